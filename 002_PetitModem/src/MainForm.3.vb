@@ -1,0 +1,731 @@
+Option Strict On
+
+Imports System
+Imports System.IO
+Imports System.Text
+Imports System.Threading
+Imports System.Runtime.InteropServices
+Imports System.Collections.Generic
+Imports System.Windows.Forms
+
+Partial Public Class MainForm
+    Inherits System.Windows.Forms.Form
+
+    Private Sub StopRecord()
+        If wi_filest IsNot Nothing Then
+            wi_filest.Close()
+            wi_filest = Nothing
+        ElseIf wi_handle <> IntPtr.Zero Then
+            Dim mmr As MMRESULT
+
+            mmr = waveInReset(wi_handle)
+            If mmr <> MMRESULT.MMSYSERR_NOERROR Then
+                Throw New Exception(mmr.ToString())
+            End If
+
+            For i As Integer = 0 To wi_ptrs.Length - 1
+                Do
+                    Thread.Sleep(10)
+                    mmr = waveInUnprepareHeader(wi_handle, wi_ptrs(i), CType(Marshal.SizeOf(GetType(WAVEHDR)), UInteger))
+                Loop While mmr = MMRESULT.WAVERR_STILLPLAYING
+                Marshal.FreeHGlobal(Marshal.ReadIntPtr(wi_ptrs(i), 0))
+                Marshal.FreeHGlobal(wi_ptrs(i))
+                wi_ptrs(i) = IntPtr.Zero
+            Next
+
+            mmr = waveInClose(wi_handle)
+            If mmr <> MMRESULT.MMSYSERR_NOERROR Then
+                Throw New Exception(mmr.ToString())
+            End If
+            wi_handle = IntPtr.Zero
+        End If
+    End Sub
+
+    Private Function GetRecordBytes() As Byte()
+        Dim ar As Byte() = wi_recordbuf.ToArray()
+        wi_recordbuf.Clear()
+        Return ar
+    End Function
+
+    Private Function IsRecordBufferEmpty() As Boolean
+        If wi_filest IsNot Nothing Then
+            OnRecord(Nothing, Nothing)
+            If Not wi_fileactive Then
+                Return False
+            End If
+        End If
+        Return (wi_recordbuf.Count = 0)
+    End Function
+
+    Private Sub OnPlay(ByVal hwo As IntPtr, ByVal whptr As IntPtr)
+        If wo_handle = IntPtr.Zero AndAlso wo_filest Is Nothing Then
+            Return
+        End If
+
+        Dim buf As Short()
+        If (wo_playbuf.Count > 0) Then
+            Dim buf_in As UShort() = CType(wo_playbuf(0), UShort())
+            wo_playbuf.RemoveAt(0)
+
+            Dim bufs As List(Of Short) = New List(Of Short)
+            Select Case wo_mode
+                Case ModulationType.FSK75bps, ModulationType.FSK300bps_1080Hz, ModulationType.FSK300bps_1750Hz, ModulationType.FSK600bps, ModulationType.FSK1200bps
+                    Dim freqs As Double()
+                    Select Case wo_mode
+                        Case ModulationType.FSK75bps
+                            freqs = New Double() {2 * Math.PI * 450.0 / 11025.0, 2 * Math.PI * 390.0 / 11025.0}
+                        Case ModulationType.FSK300bps_1080Hz
+                            freqs = New Double() {2 * Math.PI * 1180 / 11025.0, 2 * Math.PI * 980 / 11025.0}
+                        Case ModulationType.FSK300bps_1750Hz
+                            freqs = New Double() {2 * Math.PI * 1850 / 11025.0, 2 * Math.PI * 1650 / 11025.0}
+                        Case ModulationType.FSK600bps
+                            freqs = New Double() {2 * Math.PI * 1700.0 / 11025.0, 2 * Math.PI * 1300.0 / 11025.0}
+                        Case ModulationType.FSK1200bps
+                            freqs = New Double() {2 * Math.PI * 2100.0 / 11025.0, 2 * Math.PI * 1300.0 / 11025.0}
+                        Case Else
+                            Throw New Exception()
+                    End Select
+
+                    Dim i = 0
+                    Dim j = 0
+                    Dim w = buf_in(i)
+                    wo_phase += freqs(CInt((w And 1))) * wo_bittime
+
+                    Do
+                        bufs.Add(CShort(Math.Sin(wo_phase) * Short.MaxValue))
+                        wo_bittime += 1
+                        If (wo_bittime < wo_symbolwidth) Then
+                            wo_phase += freqs(CInt(w And 1))
+                        Else
+                            wo_bittime -= wo_symbolwidth
+                            wo_phase += freqs(CInt((w And 1))) * (1 - wo_bittime)
+                            w = w >> 1
+                            j += 1
+                            If (j >= 10) Then
+                                j = 0
+                                i += 1
+                                If (i >= buf_in.Length) Then
+                                    Exit Do
+                                End If
+                                w = buf_in(i)
+                            End If
+                            wo_phase += freqs(CInt(w And 1)) * wo_bittime
+                        End If
+                    Loop
+
+                Case ModulationType.PSK2400bps
+                    Dim phaseS = 2 * Math.PI * 1800.0 / 11025.0 'carrier
+
+                    Dim shifts = New Double() {2 * Math.PI * 1 / 8, 2 * Math.PI * 7 / 8, 2 * Math.PI * 3 / 8, 2 * Math.PI * 5 / 8}
+                    Dim i = 0
+                    Dim j = 0
+                    Dim w = buf_in(i)
+                    wo_phase1 += shifts(CInt(w And 3))
+                    If wo_phase1 > 7.0 Then  'To prevent overflow
+                        wo_phase1 -= 2 * Math.PI
+                    End If
+                    Dim cos As Double = Math.Cos(wo_phase1)
+                    Dim sin As Double = Math.Sin(wo_phase1)
+
+                    Do
+                        wo_buf1.Add(cos)
+                        wo_buf2.Add(sin)
+                        While wo_buf1.Count > rrc_11025_1200_08.Length
+                            wo_buf1.RemoveAt(0)
+                        End While
+                        While wo_buf2.Count > rrc_11025_1200_08.Length
+                            wo_buf2.RemoveAt(0)
+                        End While
+                        Dim sig1 As Double = 0.0
+                        Dim sig2 As Double = 0.0
+
+                        Dim k As Integer
+                        For k = 0 To wo_buf1.Count - 1
+                            sig1 = sig1 + (wo_buf1.Item(k) * rrc_11025_1200_08(k))
+                            sig2 = sig2 + (wo_buf2.Item(k) * rrc_11025_1200_08(k))
+                        Next
+                        sig1 = sig1
+                        sig2 = sig2
+
+                        Dim val1 = (Math.Cos(wo_phase) * sig1 + Math.Sin(wo_phase) * sig2) * 30000 * wo_symbolwidth * 0.71
+                        bufs.Add(CShort(val1))
+                        wo_phase += phaseS
+                        If wo_phase > 7.0 Then  'To prevent overflow
+                            wo_phase -= 2 * Math.PI
+                        End If
+                        wo_bittime += 1
+                        If wo_bittime >= wo_symbolwidth Then       ' Completed to modulate two bits
+                            wo_bittime -= wo_symbolwidth
+                            w = CType(w >> 2, UShort)
+                            j += 2
+                            If j >= 10 Then
+                                j = 0
+                                i += 1
+                                If i >= buf_in.Length Then
+                                    Exit Do
+                                End If
+                                w = buf_in(i)
+                            End If
+                            wo_phase1 += shifts(CInt(w And 3))
+                            If wo_phase1 > 7.0 Then  'To prevent overflow
+                                wo_phase1 -= 2 * Math.PI
+                            End If
+                            cos = Math.Cos(wo_phase1)
+                            sin = Math.Sin(wo_phase1)
+                        Else
+                            cos = 0
+                            sin = 0
+                        End If
+                    Loop
+
+                Case Else
+                    Throw New Exception()
+            End Select
+            buf = bufs.ToArray()
+        Else
+            buf = New Short(wi_bufferbytes - 1) {}
+        End If
+
+        If wo_filest IsNot Nothing Then
+            For i As Integer = 0 To buf.Length - 1
+                wo_filest.Write(BitConverter.GetBytes(buf(i)), 0, 2)
+            Next
+        End If
+
+        If (wo_handle <> IntPtr.Zero) Then
+            Marshal.Copy(buf, 0, Marshal.ReadIntPtr(whptr, 0), buf.Length)
+            Marshal.WriteInt32(whptr, 4, buf.Length * 2)
+            Dim mmr As MMRESULT = waveOutWrite(hwo, whptr, CType(Marshal.SizeOf(GetType(WAVEHDR)), UInteger))
+            If mmr <> MMRESULT.MMSYSERR_NOERROR Then
+            End If
+        End If
+    End Sub
+
+    Private Sub StopPlay()
+        If wo_filest IsNot Nothing Then
+            Dim pos As Long = wo_filest.Position
+            wo_filest.Seek(4, SeekOrigin.Begin)
+            wo_filest.Write(BitConverter.GetBytes(pos - 8), 0, 4)
+            wo_filest.Seek(40, SeekOrigin.Begin)
+            wo_filest.Write(BitConverter.GetBytes(pos - 44), 0, 4)
+
+            wo_filest.Close()
+            wo_filest = Nothing
+        End If
+
+        If wo_handle <> IntPtr.Zero Then
+            Dim mmr As MMRESULT = waveOutReset(wo_handle)
+            If mmr <> MMRESULT.MMSYSERR_NOERROR Then
+                Throw New Exception(mmr.ToString())
+            End If
+
+            For i As Integer = 0 To wo_ptrs.Length - 1
+                Do
+                    Thread.Sleep(10)
+                    mmr = waveOutUnprepareHeader(wo_handle, wo_ptrs(i), CType(Marshal.SizeOf(GetType(WAVEHDR)), UInteger))
+                Loop While mmr = MMRESULT.WAVERR_STILLPLAYING
+                Marshal.FreeHGlobal(Marshal.ReadIntPtr(wo_ptrs(i), 0))
+                Marshal.FreeHGlobal(wo_ptrs(i))
+                wo_ptrs(i) = IntPtr.Zero
+            Next
+
+            mmr = waveOutClose(wo_handle)
+            If mmr <> MMRESULT.MMSYSERR_NOERROR Then
+                Throw New Exception(mmr.ToString())
+            End If
+            wo_handle = IntPtr.Zero
+        End If
+
+        wo_playbuf.Clear()
+    End Sub
+
+    Private Sub SetPlayBytes(ByVal buf As Byte())
+        If buf Is Nothing OrElse buf.Length = 0 Then
+            Return
+        End If
+
+        Dim bits As Integer
+        Select Case wo_mode
+            Case ModulationType.FSK75bps
+                bits = CInt(Math.Floor(4096 / (11025 / 75) / 10))
+            Case ModulationType.FSK300bps_1080Hz, ModulationType.FSK300bps_1750Hz
+                bits = CInt(Math.Floor(4096 / (11025 / 300) / 10))
+            Case ModulationType.FSK600bps
+                bits = CInt(Math.Floor(4096 / (11025 / 600) / 10))
+            Case ModulationType.FSK1200bps
+                bits = CInt(Math.Floor(4096 / (11025 / 1200) / 10))
+            Case ModulationType.PSK2400bps
+                bits = CInt(Math.Floor(4096 / (11025 / 2400) / 10))
+            Case Else
+                Throw New Exception()
+        End Select
+
+        Dim j As Integer = 0
+        Do While (buf.Length - j > 0)
+            Dim buf_out As UShort()
+            Dim l As Integer = buf.Length - j
+            If (l >= bits) Then
+                l = bits
+            End If
+            buf_out = New UShort(l - 1) {}
+            For i As Integer = 0 To buf_out.Length - 1
+                Dim n As UShort = CType(buf(j + i), UShort) << 1
+                buf_out(i) = CType(&H200 + n, UShort)
+            Next
+            wo_playbuf.Add(buf_out)
+            j += buf_out.Length
+        Loop
+
+        If wo_filest IsNot Nothing AndAlso wo_handle = IntPtr.Zero Then
+            Do While (wo_playbuf.Count > 0)
+                OnPlay(IntPtr.Zero, IntPtr.Zero)
+            Loop
+        End If
+
+    End Sub
+
+    Private Sub SetPlayTone(ByVal count As Integer)
+        If count = 0 Then
+            Return
+        End If
+
+        Dim bits As Integer
+        Select Case wo_mode
+            Case ModulationType.FSK75bps
+                bits = CInt(Math.Floor(4096 / (11025 / 75) / 10))
+            Case ModulationType.FSK300bps_1080Hz, ModulationType.FSK300bps_1750Hz
+                bits = CInt(Math.Floor(4096 / (11025 / 300) / 10))
+            Case ModulationType.FSK600bps
+                bits = CInt(Math.Floor(4096 / (11025 / 600) / 10))
+            Case ModulationType.FSK1200bps
+                bits = CInt(Math.Floor(4096 / (11025 / 1200) / 10))
+            Case ModulationType.PSK2400bps
+                bits = CInt(Math.Floor(4096 / (11025 / 2400) / 10))
+            Case Else
+                Throw New Exception()
+        End Select
+
+        Dim j As Integer = 0
+        Do While (count - j > 0)
+            Dim buf_out As UShort()
+            Dim l As Integer = count - j
+            If (l >= bits) Then
+                l = bits
+            End If
+            buf_out = New UShort(l - 1) {}
+            For i As Integer = 0 To buf_out.Length - 1
+                buf_out(i) = CType(&H2AA, UShort)
+            Next
+            wo_playbuf.Add(buf_out)
+            j += buf_out.Length
+        Loop
+
+        If wo_filest IsNot Nothing AndAlso wo_handle = IntPtr.Zero Then
+            Do While (wo_playbuf.Count > 0)
+                OnPlay(IntPtr.Zero, IntPtr.Zero)
+            Loop
+        End If
+
+    End Sub
+
+    Private Function IsPlayBufferEmpty() As Boolean
+        Return (wo_playbuf.Count = 0)
+    End Function
+
+    Private Function CreateInitialPacket(ByVal st As StateHolder, ByVal framesize As Integer, ByVal headersize As Integer) As Byte()
+        Dim buf As Byte() = New Byte(framesize + 1 + 2 + 2 - 1) {}
+
+        buf(0) = CType(&HFF, Byte)
+        buf(1) = CType(&H0, Byte)
+        buf(2) = CType(&H0, Byte)
+        Array.Copy(BitConverter.GetBytes(CInt(st.filesize)), 0, buf, 3, 4)
+        st.filenamebuf = Encoding.ASCII.GetBytes(st.filename)
+        If wo_mode = ModulationType.FSK75bps Then
+            buf(7) = CType(&H74, Byte)
+            buf(8) = CType(&H65, Byte)
+            buf(9) = CType(&H73, Byte)
+            buf(10) = CType(&H74, Byte)
+            buf(11) = CType(&H0, Byte)
+        ElseIf (st.filenamebuf.Length >= 14) Then
+            Array.Copy(st.filenamebuf, 0, buf, 7, 14)
+            buf(21) = CType(&H0, Byte)
+        Else
+            Array.Copy(st.filenamebuf, 0, buf, 7, st.filenamebuf.Length)
+            buf(st.filenamebuf.Length + 7) = CType(&H0, Byte)
+        End If
+
+        Dim crc As UShort = CType(&HFFFF, UShort)
+        For i As Integer = 1 To framesize + 2
+            crc = CUShort(crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8))
+        Next
+        crc = crc Xor CUShort(&HFFFF)
+        buf(framesize + 3) = CType((crc Mod 256), Byte)
+        buf(framesize + 4) = CType((crc \ 256), Byte)
+
+        st.crcdef = crc
+
+        Dim dstr As String = ""
+        For j As Integer = 0 To buf.Count - 1
+            dstr += buf(j).ToString("X2") + " "
+        Next
+
+        Dim lbuf As List(Of Byte) = New List(Of Byte)
+        For i As Integer = 0 To headersize - 1
+            lbuf.Add(CType(&HFF, Byte))
+        Next
+        lbuf.AddRange(buf)
+
+        Return lbuf.ToArray()
+    End Function
+
+    Private Function CreateDataPacket(ByVal packetnum As Integer, ByVal data As Byte(), ByVal framesize As Integer, ByVal headersize As Integer, ByVal st As StateHolder) As Byte()
+        If data.Length <> framesize Then
+            Throw New Exception()
+        End If
+
+        Dim buf As Byte() = New Byte(framesize + 1 + 2 + 2 - 1) {}
+
+        buf(0) = CType(&HFF, Byte)
+        buf(1) = CType((packetnum Mod 255), Byte)
+        buf(2) = CType((packetnum \ 255), Byte)
+        Array.Copy(data, 0, buf, 3, data.Length)
+
+        Dim crc As UShort = st.crcdef
+        For i As Integer = 1 To framesize + 2
+            crc = CUShort(crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8))
+        Next
+        crc = crc Xor CUShort(&HFFFF)
+        buf(framesize + 3) = CType((crc Mod 256), Byte)
+        buf(framesize + 4) = CType((crc \ 256), Byte)
+
+        Dim dstr As String = ""
+        For j As Integer = 0 To buf.Count - 1
+            dstr += buf(j).ToString("X2") + " "
+        Next
+
+        Dim lbuf As List(Of Byte) = New List(Of Byte)
+        For i As Integer = 0 To headersize - 1
+            lbuf.Add(CType(&HFF, Byte))
+        Next
+        lbuf.AddRange(buf)
+
+        Return lbuf.ToArray()
+    End Function
+
+    Private Function CreateRequestPacket(ByVal packetnums As Integer(), ByVal headersize As Integer) As Byte()
+        Dim buf As Byte() = New Byte(1 + packetnums.Count * 2 + 2) {}
+
+        buf(0) = CType(&HFF, Byte)
+        Dim k As Integer = 1
+        Dim crc As UShort = CType(&HFFFF, UShort)
+        For j As Integer = 0 To packetnums.Count - 1
+            buf(k) = CType((packetnums(j) Mod 255), Byte)
+            buf(k + 1) = CType((packetnums(j) \ 255), Byte)
+            crc = CUShort(crctable((crc Xor buf(k)) And &HFF) Xor (crc >> 8))
+            crc = CUShort(crctable((crc Xor buf(k + 1)) And &HFF) Xor (crc >> 8))
+            k += 2
+        Next
+        crc = crc Xor CUShort(&HFFFF)
+        buf(k) = CType((crc Mod 256), Byte)
+        buf(k + 1) = CType((crc \ 256), Byte)
+
+        Dim dstr As String = ""
+        For j As Integer = 0 To buf.Count() - 1
+            dstr += buf(j).ToString("X2") + " "
+        Next
+
+        Dim lbuf As List(Of Byte) = New List(Of Byte)
+        For i As Integer = 0 To headersize - 1
+            lbuf.Add(CType(&HFF, Byte))
+        Next
+        lbuf.AddRange(buf)
+
+        Return lbuf.ToArray()
+    End Function
+
+    Private Function AnalyzeRequestPacket(ByVal data As Byte(), ByVal st As StateHolder, ByVal packetcount As Integer) As Integer()
+        st.protocolbuf.AddRange(data)
+
+        Dim buf As Byte()
+        Dim lbuf As List(Of Integer)
+        Do
+            Do While st.protocolbuf.Count > 0 AndAlso st.protocolbuf(0) <> CType(&HFF, Byte)
+                st.protocolbuf.RemoveAt(0)
+            Loop
+            Do While st.protocolbuf.Count > 1 AndAlso st.protocolbuf(1) = CType(&HFF, Byte)
+                st.protocolbuf.RemoveAt(0)
+            Loop
+
+            If st.protocolbuf.Count >= 1 + 2 * packetcount + 2 Then
+                buf = New Byte(1 + 2 * packetcount + 2 - 1) {}
+                st.protocolbuf.CopyTo(0, buf, 0, buf.Length)
+                st.protocolbuf.RemoveAt(0)
+
+                Dim dstr As String = ""
+                For i As Integer = 0 To buf.Length - 1
+                    dstr += buf(i).ToString("X2") + " "
+                Next
+
+                Dim crc As UShort = CType(&HFFFF, UShort)
+                For i As Integer = 1 To buf.Length - 1 - 2
+                    crc = CUShort(crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8))
+                Next
+                crc = crc Xor CUShort(&HFFFF)
+
+                lbuf = New List(Of Integer)
+                For i As Integer = 0 To packetcount - 1
+                    Dim d As Integer = CInt(buf(1 + i * 2) + buf(2 + i * 2) * 255)
+                    If d <> &HFEFF Then
+                        lbuf.Add(CInt(buf(1 + i * 2) + buf(2 + i * 2) * 255))
+                    End If
+                Next
+
+                If crc = System.BitConverter.ToUInt16(buf, 11) Then
+                    Exit Do
+                Else
+                    st.totalerrors += 1
+                End If
+            Else
+                Return New Integer(-1) {}
+            End If
+        Loop
+
+        st.protocolbuf.RemoveRange(0, buf.Length - 1)
+        Return lbuf.ToArray()
+    End Function
+
+    Private Function AnalyzeDataPacket(ByVal data As Byte(), ByVal framesize As Integer, ByVal st As StateHolder) As Integer
+        st.protocolbuf.AddRange(data)
+
+        Dim crc As UShort
+        Dim packetnum As Integer
+        Dim buf As Byte()
+        Do
+            Do While st.protocolbuf.Count > 0 AndAlso st.protocolbuf(0) <> CType(&HFF, Byte)
+                st.protocolbuf.RemoveAt(0)
+            Loop
+            Do While st.protocolbuf.Count > 1 AndAlso st.protocolbuf(1) = CType(&HFF, Byte)
+                st.protocolbuf.RemoveAt(0)
+            Loop
+
+            If st.protocolbuf.Count >= framesize + 1 + 2 + 2 Then
+                buf = New Byte(framesize + 1 + 2 + 2 - 1) {}
+                st.protocolbuf.CopyTo(0, buf, 0, buf.Length)
+
+                Dim dstr As String = ""
+                For i As Integer = 0 To buf.Length - 1
+                    dstr += buf(i).ToString("X2") + " "
+                Next
+
+                packetnum = CInt(buf(1) + buf(2) * 255)
+                If (packetnum = 0) Then
+                    crc = CType(&HFFFF, UShort)
+                Else
+                    crc = st.crcdef
+                End If
+                For i As Integer = 1 To buf.Length - 2 - 1
+                    crc = CUShort(crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8))
+                Next
+                crc = crc Xor CUShort(&HFFFF)
+                If crc <> BitConverter.ToUInt16(buf, framesize + 1 + 2 + 2 - 2) Then
+                    If packetnum > 0 AndAlso packetnum <= st.maxpacketsnum Then
+                        If Not st.packets.ContainsKey(packetnum) Then
+                            st.packets(packetnum) = False
+                        End If
+                        st.sendpacketnum = packetnum
+                    End If
+                    st.totalerrors += 1
+                    st.protocolbuf.RemoveAt(0)
+                Else
+                    st.sendpacketnum = packetnum
+                    If packetnum <= st.maxpacketsnum Then
+                        Exit Do
+                    End If
+                    st.totalerrors += 1
+                    st.protocolbuf.RemoveRange(0, buf.Length)
+                End If
+            Else
+                Return -1
+            End If
+        Loop
+
+        If st.packets.ContainsKey(packetnum) AndAlso st.packets(packetnum) = True Then
+            st.protocolbuf.RemoveRange(0, buf.Length)
+            Return packetnum
+        End If
+
+        If packetnum = 0 Then
+            st.filesize = BitConverter.ToUInt32(buf, 3)
+            st.maxpacketsnum = CInt((st.filesize + framesize - 1) \ framesize)
+
+            Dim l As Integer = -1
+            For i As Integer = 0 To buf.Length - 8
+                If buf(i + 7) = 0 Then
+                    l = i
+                    Exit For
+                End If
+            Next
+
+            If l < 0 Then
+                st.filename = "noname"
+            Else
+                st.filename = Encoding.UTF8.GetString(buf, 7, l)
+            End If
+
+            If st.packets.ContainsKey(packetnum) Then
+                st.packets(packetnum) = True
+            Else
+                st.packets.Add(packetnum, True)
+            End If
+            st.crcdef = crc
+
+        Else
+            Dim len As Integer = framesize
+            If (packetnum - 1) * framesize + len > st.filesize Then
+                len = CInt(st.filesize - (packetnum - 1) * framesize)
+            End If
+
+            For i As Integer = st.filecontents.Count To ((packetnum - 1) * framesize + len) - 1
+                st.filecontents.Add(CType(&H3F, Byte))
+            Next
+
+            For i As Integer = 0 To len - 1
+                st.filecontents((packetnum - 1) * framesize + i) = buf(i + 3)
+            Next
+
+            If st.packets.ContainsKey(packetnum) Then
+                st.packets(packetnum) = True
+            Else
+                st.packets.Add(packetnum, True)
+            End If
+            st.receivebytes += len
+
+        End If
+
+        Dim rcvfin As Boolean = True
+        For i As Integer = 0 To st.maxpacketsnum
+            If Not (st.packets.ContainsKey(i) AndAlso st.packets(i)) Then
+                rcvfin = False
+                Exit For
+            End If
+        Next
+        st.receivefin = If(st.receivefin OrElse rcvfin, True, False)
+
+        st.protocolbuf.RemoveRange(0, buf.Length)
+
+        Return packetnum
+    End Function
+
+    Private Sub AboutToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles AboutToolStripMenuItem.Click
+        Dim about As AboutForm = New AboutForm()
+        about.ShowDialog()
+    End Sub
+
+    Private Sub ExitToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ExitToolStripMenuItem.Click
+        Me.Close()
+    End Sub
+
+    Private Sub SendSimplexToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SendSimplexToolStripMenuItem.Click
+        StartSendSimplex(Nothing)
+    End Sub
+
+    Private Sub SendToWAVFileToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SendToWAVFileToolStripMenuItem.Click
+        StartSendToWAVFile(Nothing)
+    End Sub
+
+    Private Sub SendWithRetryToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SendWithRetryToolStripMenuItem.Click
+        StartSendWithRetry(Nothing)
+    End Sub
+
+    Private Sub ReceiveSimplexToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ReceiveSimplexToolStripMenuItem.Click
+        StartReceiveSimplex()
+    End Sub
+
+    Private Sub ReceiveFromWAVFileToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ReceiveFromWAVFileToolStripMenuItem.Click
+        StartReceiveFromWAVFile(Nothing)
+    End Sub
+
+    Private Sub ReceiveWithRetryToolStripMenuItem_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ReceiveWithRetryToolStripMenuItem.Click
+        StartReceiveWithRetry()
+    End Sub
+
+    Private Sub SendSimplexButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SendSimplexButton.Click
+        StartSendSimplex(Nothing)
+    End Sub
+
+    Private Sub SendToWAVFileButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SendToWAVFileButton.Click
+        StartSendToWAVFile(Nothing)
+    End Sub
+
+    Private Sub SendWithRetryButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles SendWithRetryButton.Click
+        StartSendWithRetry(Nothing)
+    End Sub
+
+    Private Sub ReceiveSimplexButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ReceiveSimplexButton.Click
+        StartReceiveSimplex()
+    End Sub
+
+    Private Sub ReceiveFromWAVFileButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ReceiveFromWAVFileButton.Click
+        StartReceiveFromWAVFile(Nothing)
+    End Sub
+
+    Private Sub ReceiveWithRetryButton_Click(ByVal sender As Object, ByVal e As EventArgs) Handles ReceiveWithRetryButton.Click
+        StartReceiveWithRetry()
+    End Sub
+
+    Private Sub SendSimplexButton_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles SendSimplexButton.DragDrop
+        If (e.Data.GetDataPresent(DataFormats.FileDrop)) Then
+            Dim files As String() = DirectCast(e.Data.GetData(DataFormats.FileDrop, False), String())
+            If files.Length = 1 Then
+                StartSendSimplex(files(0))
+            End If
+        End If
+    End Sub
+
+    Private Sub SendButton_DragEnter(ByVal sender As Object, ByVal e As DragEventArgs) Handles SendSimplexButton.DragEnter, SendToWAVFileButton.DragEnter, SendWithRetryButton.DragEnter
+        e.Effect = DragDropEffects.None
+        If (e.Data.GetDataPresent(DataFormats.FileDrop)) Then
+            Dim files As String() = DirectCast(e.Data.GetData(DataFormats.FileDrop, False), String())
+            If files.Length = 1 Then
+                e.Effect = DragDropEffects.Copy
+            End If
+        End If
+    End Sub
+
+    Private Sub ReceiveFromWAVFileButton_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles ReceiveFromWAVFileButton.DragDrop
+        If (e.Data.GetDataPresent(DataFormats.FileDrop)) Then
+            Dim files As String() = DirectCast(e.Data.GetData(DataFormats.FileDrop, False), String())
+            If files.Length = 1 Then
+                If Path.GetExtension(files(0)).ToLowerInvariant() = ".wav" Then
+                    StartReceiveFromWAVFile(files(0))
+                End If
+            End If
+        End If
+    End Sub
+
+    Private Sub ReceiveFromWAVFileButton_DragEnter(ByVal sender As Object, ByVal e As DragEventArgs) Handles ReceiveFromWAVFileButton.DragEnter
+        e.Effect = DragDropEffects.None
+        If (e.Data.GetDataPresent(DataFormats.FileDrop)) Then
+            Dim files As String() = DirectCast(e.Data.GetData(DataFormats.FileDrop, False), String())
+            If files.Length = 1 Then
+                If Path.GetExtension(files(0)).ToLowerInvariant() = ".wav" Then
+                    e.Effect = DragDropEffects.Copy
+                End If
+            End If
+        End If
+    End Sub
+
+    Private Sub SendWithRetryButton_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles SendWithRetryButton.DragDrop
+        Dim files As String() = DirectCast(e.Data.GetData(DataFormats.FileDrop, False), String())
+        StartSendWithRetry(files(0))
+    End Sub
+
+    Private Sub EnableButtons(ByVal enable As Boolean)
+        ComboBoxSpeed.Enabled = enable
+        SendGroupBox.Enabled = enable
+        ReceiveGroupBox.Enabled = enable
+        SendToolStripMenuItem.Enabled = enable
+        ReceiveToolStripMenuItem.Enabled = enable
+    End Sub
+
+End Class
