@@ -450,7 +450,7 @@ Public Class Form1
     ''' </summary>
     Private Sub Pzg2Png(ByVal filename As String)
         Dim name As String
-        name = Path.GetDirectoryName(filename) & "\" & Path.GetFileNameWithoutExtension(filename) & ".PNG"
+        name = Path.Combine(Path.GetDirectoryName(filename), Path.GetFileNameWithoutExtension(filename) & ".PNG")
 
         Dim w, h As UInt16, buf_lz As List(Of Byte)
 
