@@ -11,6 +11,107 @@ Imports System.Windows.Forms
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 
+    ''' <summary>
+    ''' Opens the record side: the WAV file when a name is given, else InputDeviceID with its
+    ''' buffers queued to the window handle. Sets up what OnRecord reads for the mode.
+    ''' </summary>
+    Private Sub InitRecord(ByVal handle As IntPtr, ByVal mode As ModulationType, ByVal filename As String)
+        Dim rate, mark, space As Double
+        wi_mode = mode
+        wi_resample = 1
+        Select Case mode
+            Case ModulationType.FSK75bps
+                wi_resample = 5
+                wi_fir = New List(Of Double)(rc_2205_75_1)
+                rate = 75 : mark = 390 : space = 450
+            Case ModulationType.FSK300bps_1080Hz
+                wi_fir = New List(Of Double)(rc_11025_300_1)
+                rate = 300 : mark = 980 : space = 1180
+            Case ModulationType.FSK300bps_1750Hz
+                wi_fir = New List(Of Double)(rc_11025_300_1)
+                rate = 300 : mark = 1650 : space = 1850
+            Case ModulationType.FSK600bps
+                wi_fir = New List(Of Double)(rc_11025_600_1)
+                rate = 600 : mark = 1300 : space = 1700
+            Case ModulationType.FSK1200bps
+                wi_fir = New List(Of Double)(rc_11025_1200_1)
+                rate = 1200 : mark = 1300 : space = 2100
+            Case ModulationType.PSK2400bps
+                wi_fir = New List(Of Double)(rrc_11025_1200_08)
+                rate = 1200 : mark = 1800 : space = 1800
+            Case Else
+                Throw New Exception()
+        End Select
+        ' Mark is the tone OnPlay sends for bit 1, space the one for bit 0.
+        wi_symbolwidth = def_samplerate / wi_resample / rate
+        wi_omega_m = 2 * Math.PI * mark * wi_resample / def_samplerate
+        wi_omega_s = 2 * Math.PI * space * wi_resample / def_samplerate
+        wi_iir = New List(Of Double)(iir_lpf_11025_2205)
+
+        wi_resamplecount = 0 : wi_timecount = 0 : wi_bittime = 0 : wi_bittime2 = 0
+        wi_level = 1 / 256.0 : wi_autogain = 16 : wi_dv = 0 : wi_dmk = 0 : wi_dsp = 0
+        wi_gardner_dv1 = 0 : wi_gardner_dv2 = 0 : wi_gardner_c1 = 0 : wi_gardner_s1 = 0
+        wi_gardner_c2 = 0 : wi_gardner_s2 = 0 : wi_vs = 0 : wi_vc = 0
+        wi_cbit = 0 : wi_data = 0 : wi_r = 0 : wi_d_omega = 0
+        wi_dd = New List(Of Double)(New Double() {0, 0, 0, 0})
+        wi_dd_1 = New List(Of Double)
+        wi_dc1 = New List(Of Double)(New Double(wi_fir.Count - 1) {})
+        wi_ds1 = New List(Of Double)(New Double(wi_fir.Count - 1) {})
+        wi_recordbuf = New List(Of Byte)
+
+        If filename IsNot Nothing Then
+            ' The 44-byte header that InitPlay writes: the format fields start at offset 20.
+            wi_filest = New FileStream(filename, FileMode.Open, FileAccess.Read)
+            Dim hdr(43) As Byte
+            wi_filest.Read(hdr, 0, hdr.Length)
+            wi_fmt.wFormatTag = BitConverter.ToUInt16(hdr, 20)
+            wi_fmt.nChannels = BitConverter.ToUInt16(hdr, 22)
+            wi_fmt.nSamplesPerSec = BitConverter.ToUInt32(hdr, 24)
+            wi_fmt.nAvgBytesPerSec = BitConverter.ToUInt32(hdr, 28)
+            wi_fmt.nBlockAlign = BitConverter.ToUInt16(hdr, 32)
+            wi_fmt.wBitsPerSample = BitConverter.ToUInt16(hdr, 34)
+            wi_fileactive = True
+        Else
+            wi_fmt = CreateFormat()
+            Dim mmr As MMRESULT = waveInOpen(wi_handle, InputDeviceID, wi_fmt, handle, IntPtr.Zero, WaveInOutOpenFlags.CALLBACK_WINDOW)
+            If mmr <> MMRESULT.MMSYSERR_NOERROR Then
+                Throw New Exception(mmr.ToString())
+            End If
+            wi_ptrs = New IntPtr(3) {}
+            For i As Integer = 0 To wi_ptrs.Length - 1
+                wi_ptrs(i) = CreateHeader(wi_bufferbytes)
+                waveInPrepareHeader(wi_handle, wi_ptrs(i), CType(Marshal.SizeOf(GetType(WAVEHDR)), UInteger))
+                waveInAddBuffer(wi_handle, wi_ptrs(i), CType(Marshal.SizeOf(GetType(WAVEHDR)), UInteger))
+            Next
+            waveInStart(wi_handle)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' 11025 Hz 16-bit mono PCM, the rate every filter table is made for.
+    ''' </summary>
+    Private Function CreateFormat() As WAVEFORMATEX
+        Dim f As New WAVEFORMATEX
+        f.wFormatTag = WAVE_FORMAT.WAVE_FORMAT_PCM
+        f.nChannels = 1
+        f.nSamplesPerSec = def_samplerate
+        f.wBitsPerSample = 16
+        f.SetAutoParams()
+        Return f
+    End Function
+
+    ''' <summary>
+    ''' A WAVEHDR and its buffer in unmanaged memory, freed by StopRecord and StopPlay.
+    ''' </summary>
+    Private Function CreateHeader(ByVal bytes As Integer) As IntPtr
+        Dim hdr As New WAVEHDR
+        hdr.lpData = Marshal.AllocHGlobal(bytes)
+        hdr.dwBufferLength = CUInt(bytes)
+        Dim ptr As IntPtr = Marshal.AllocHGlobal(Marshal.SizeOf(GetType(WAVEHDR)))
+        Marshal.StructureToPtr(hdr, ptr, False)
+        Return ptr
+    End Function
+
     Private Sub StopRecord()
         If wi_filest IsNot Nothing Then
             wi_filest.Close()
@@ -56,6 +157,63 @@ Partial Public Class MainForm
         End If
         Return (wi_recordbuf.Count = 0)
     End Function
+
+    ''' <summary>
+    ''' Opens the play side: a new WAV file when a name is given, else OutputDeviceID with its
+    ''' buffers handed to OnPlay once each. Sets up what OnPlay reads for the mode.
+    ''' </summary>
+    Private Sub InitPlay(ByVal handle As IntPtr, ByVal mode As ModulationType, ByVal filename As String)
+        wo_mode = mode
+        Select Case mode
+            Case ModulationType.FSK75bps
+                wo_symbolwidth = def_samplerate / 75.0
+            Case ModulationType.FSK300bps_1080Hz, ModulationType.FSK300bps_1750Hz
+                wo_symbolwidth = def_samplerate / 300.0
+            Case ModulationType.FSK600bps
+                wo_symbolwidth = def_samplerate / 600.0
+            Case ModulationType.FSK1200bps, ModulationType.PSK2400bps
+                wo_symbolwidth = def_samplerate / 1200.0
+            Case Else
+                Throw New Exception()
+        End Select
+        wo_phase = 0 : wo_phase1 = 0 : wo_bittime = 0
+        wo_playbuf = New List(Of UShort())
+        wo_buf1 = New List(Of Double)
+        wo_buf2 = New List(Of Double)
+        wo_fmt = CreateFormat()
+
+        If filename IsNot Nothing Then
+            ' The two sizes, at offsets 4 and 40, are filled in by StopPlay.
+            wo_filest = New FileStream(filename, FileMode.Create)
+            Dim bw As New BinaryWriter(wo_filest)
+            bw.Write(Encoding.ASCII.GetBytes("RIFF"))
+            bw.Write(0UI)
+            bw.Write(Encoding.ASCII.GetBytes("WAVEfmt "))
+            bw.Write(16UI)
+            bw.Write(wo_fmt.wFormatTag)
+            bw.Write(wo_fmt.nChannels)
+            bw.Write(wo_fmt.nSamplesPerSec)
+            bw.Write(wo_fmt.nAvgBytesPerSec)
+            bw.Write(wo_fmt.nBlockAlign)
+            bw.Write(wo_fmt.wBitsPerSample)
+            bw.Write(Encoding.ASCII.GetBytes("data"))
+            bw.Write(0UI)
+            bw.Flush()
+        Else
+            Dim mmr As MMRESULT = waveOutOpen(wo_handle, OutputDeviceID, wo_fmt, handle, IntPtr.Zero, WaveInOutOpenFlags.CALLBACK_WINDOW)
+            If mmr <> MMRESULT.MMSYSERR_NOERROR Then
+                Throw New Exception(mmr.ToString())
+            End If
+            wo_ptrs = New IntPtr(3) {}
+            For i As Integer = 0 To wo_ptrs.Length - 1
+                wo_ptrs(i) = CreateHeader(wo_bufferbytes)
+                waveOutPrepareHeader(wo_handle, wo_ptrs(i), CType(Marshal.SizeOf(GetType(WAVEHDR)), UInteger))
+            Next
+            For i As Integer = 0 To wo_ptrs.Length - 1
+                OnPlay(wo_handle, wo_ptrs(i))
+            Next
+        End If
+    End Sub
 
     Private Sub OnPlay(ByVal hwo As IntPtr, ByVal whptr As IntPtr)
         If wo_handle = IntPtr.Zero AndAlso wo_filest Is Nothing Then
@@ -713,6 +871,10 @@ Partial Public Class MainForm
                 End If
             End If
         End If
+    End Sub
+
+    Private Sub SendToWAVFileButton_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles SendToWAVFileButton.DragDrop
+        StartSendToWAVFile(DirectCast(e.Data.GetData(DataFormats.FileDrop, False), String())(0))
     End Sub
 
     Private Sub SendWithRetryButton_DragDrop(ByVal sender As Object, ByVal e As DragEventArgs) Handles SendWithRetryButton.DragDrop

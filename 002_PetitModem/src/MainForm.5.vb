@@ -356,26 +356,6 @@ Partial Public Class MainForm
 
 #Region "Win32 API Library"
 
-    <System.Runtime.InteropServices.DllImport("winmm.dll")> _
-    Public Shared Function waveInGetNumDevs() As Integer
-
-    End Function
-
-    <System.Runtime.InteropServices.DllImport("winmm.dll")> _
-    Public Shared Function waveInGetDevCaps(ByVal uDeviceID As Integer, ByRef pwoc As WAVEINCAPS, ByVal cbwoc As Integer) As Integer
-
-    End Function
-
-    <System.Runtime.InteropServices.DllImport("winmm.dll")> _
-    Public Shared Function waveOutGetNumDevs() As Integer
-
-    End Function
-
-    <System.Runtime.InteropServices.DllImport("winmm.dll")> _
-    Public Shared Function waveOutGetDevCaps(ByVal uDeviceID As Integer, ByRef pwoc As WAVEOUTCAPS, ByVal cbwoc As Integer) As Integer
-
-    End Function
-
     Public Structure WAVEFORMATEX
         Public wFormatTag As UShort
         Public nChannels As UShort
@@ -566,9 +546,9 @@ Partial Public Class MainForm
         Public crcdef As UShort
         Public filesize As Long
         Public protocolbuf As New List(Of Byte)
-        Public snd_framesize As Integer
-        Public snd_headersize As Integer
-        Public rcv_framesize As Integer
+        Public snd_framesize As Integer = 256
+        Public snd_headersize As Integer = 4
+        Public rcv_framesize As Integer = 256
         Public sendbytes As Integer  'Sendable bytes per baud
         Public sendwavbytes As Integer  'Sendable bytes per baud
         Public sendpacketnum As Integer

@@ -72,9 +72,8 @@ Partial Public Class MainForm
 
 #Region "2205Hz 2次 IIR ローパスフィルタ"
 
-    '算出にはScilabを使用
-
-    Dim iir_lpf_11025_2205() As Double
+    ' Butterworth, bilinear transform, fc 2205 Hz at 11025 Hz; in OnRecord's order a1, a2, b0, b1, b2
+    Dim iir_lpf_11025_2205() As Double = {-0.3695273774, 0.1958157127, 0.2065720838, 0.4131441677, 0.2065720838}
 
 #End Region
 
@@ -82,18 +81,27 @@ Partial Public Class MainForm
 #Region "ルートレイズドコサインフィルタ"
 
     ''' <summary>
-    ''' The filter arrays are declared without a size. Each one is Nothing until it is assigned, and
-    ''' indexing it before then throws NullReferenceException.
+    ''' Root raised cosine, 1200 baud, roll-off 0.8, four symbols each side, scaled to a DC gain of 1
+    ''' so that OnPlay's PSK output stays inside CShort.
     ''' </summary>
-    Dim rrc_11025_1200_08() As Double
+    Dim rrc_11025_1200_08() As Double = {0.0004458236, 0.00066324742, 0.00063382429, 0.00033676075, -0.00014868089, -0.00066108208, -0.0010079909, -0.0010352874, _
+        -0.00069125007, -6.0770067e-05, 0.00064704932, 0.0011598296, 0.0012358474, 0.00076120625, -0.00018503024, -0.0013267959, _
+        -0.0022597622, -0.0025805437, -0.0020407026, -0.00067517272, 0.0011452468, 0.0027709053, 0.0034430503, 0.0025435299, _
+        -0.00013939618, -0.0042088055, -0.0085939583, -0.011666918, -0.011539999, -0.0064922086, 0.0045692772, 0.021727173, _
+        0.043857792, 0.068689067, 0.093123181, 0.11376923, 0.12757673, 0.13243115, 0.12757673, 0.11376923, _
+        0.093123181, 0.068689067, 0.043857792, 0.021727173, 0.0045692772, -0.0064922086, -0.011539999, -0.011666918, _
+        -0.0085939583, -0.0042088055, -0.00013939618, 0.0025435299, 0.0034430503, 0.0027709053, 0.0011452468, -0.00067517272, _
+        -0.0020407026, -0.0025805437, -0.0022597622, -0.0013267959, -0.00018503024, 0.00076120625, 0.0012358474, 0.0011598296, _
+        0.00064704932, -6.0770067e-05, -0.00069125007, -0.0010352874, -0.0010079909, -0.00066108208, -0.00014868089, 0.00033676075, _
+        0.00063382429, 0.00066324742, 0.0004458236}
 
     Dim rc_11025_1200_08() As Double
 
     'EYEPATTERN生成用
-    Dim rc_11025_1200_1() As Double
-    Dim rc_11025_600_1() As Double
-    Dim rc_11025_300_1() As Double
-    Dim rc_2205_75_1() As Double
+    Dim rc_11025_1200_1() As Double = CreateRaisedCosineFirTable(11025, 1200, 1)
+    Dim rc_11025_600_1() As Double = CreateRaisedCosineFirTable(11025, 600, 1)
+    Dim rc_11025_300_1() As Double = CreateRaisedCosineFirTable(11025, 300, 1)
+    Dim rc_2205_75_1() As Double = CreateRaisedCosineFirTable(2205, 75, 1)
 
 #End Region
 
