@@ -95,10 +95,10 @@ Partial Public Class MainForm
         ElseIf wi_handle <> IntPtr.Zero Then
             'JP: 録音オン
             'JP: 録音機から録音の場合 'EN: When record from recorder
-            data_ = New Byte(Marshal.ReadInt32(whptr, 8) - 1) {}
+            data_ = New Byte(Marshal.ReadInt32(whptr, Marshal.OffsetOf(GetType(WAVEHDR), "dwBytesRecorded").ToInt32()) - 1) {}
             'JP: バッファから読み出し 'EN: Read from buffer
             Marshal.Copy(Marshal.ReadIntPtr(whptr, 0), data_, 0, data_.Length)
-            Marshal.WriteInt32(whptr, 8, 0)
+            Marshal.WriteInt32(whptr, Marshal.OffsetOf(GetType(WAVEHDR), "dwBytesRecorded").ToInt32(), 0)
             'JP: バッファを再利用できるようにする 'EN: Make the buffer reusable
             Dim mr As MMRESULT = waveInAddBuffer(hwi, whptr, CUInt(Marshal.SizeOf(GetType(WAVEHDR))))
             If mr <> MMRESULT.MMSYSERR_NOERROR Then

@@ -204,7 +204,8 @@ Partial Public Class MainForm
             If mmr <> MMRESULT.MMSYSERR_NOERROR Then
                 Throw New Exception(mmr.ToString())
             End If
-            wo_ptrs = New IntPtr(3) {}
+            ' Two buffers, so the closing tone outlasts what is still queued when StopPlay resets.
+            wo_ptrs = New IntPtr(1) {}
             For i As Integer = 0 To wo_ptrs.Length - 1
                 wo_ptrs(i) = CreateHeader(wo_bufferbytes)
                 waveOutPrepareHeader(wo_handle, wo_ptrs(i), CType(Marshal.SizeOf(GetType(WAVEHDR)), UInteger))
@@ -352,7 +353,7 @@ Partial Public Class MainForm
 
         If (wo_handle <> IntPtr.Zero) Then
             Marshal.Copy(buf, 0, Marshal.ReadIntPtr(whptr, 0), buf.Length)
-            Marshal.WriteInt32(whptr, 4, buf.Length * 2)
+            Marshal.WriteInt32(whptr, Marshal.OffsetOf(GetType(WAVEHDR), "dwBufferLength").ToInt32(), buf.Length * 2)
             Dim mmr As MMRESULT = waveOutWrite(hwo, whptr, CType(Marshal.SizeOf(GetType(WAVEHDR)), UInteger))
             If mmr <> MMRESULT.MMSYSERR_NOERROR Then
             End If

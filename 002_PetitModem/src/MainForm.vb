@@ -244,7 +244,7 @@ Partial Public Class MainForm
 
 #Region "タイマー、録音"
 
-    Private WAVE_MAPPER As Integer
+    Private WAVE_MAPPER As Integer = -1
 
 #Region "Win32 Declaration"
 
@@ -362,7 +362,7 @@ Partial Public Class MainForm
     Private stopflag As Boolean
     Private states As StateHolder
     Private fmt As WAVEFORMATEX
-    Private packetnums As List(Of Integer)
+    Private packetnums As New List(Of Integer)
 
 #End Region
 
