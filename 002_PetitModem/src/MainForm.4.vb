@@ -598,6 +598,9 @@ SEND_PACKET:
                 Next
 
                 SetPlayBytes(CreateDataPacket(states.sendpacketnum, tmp, states.snd_framesize, states.snd_headersize, states))
+                ' A short tone behind the packet lets the PSK filter's tail out before playback falls
+                ' silent, as the closing tone does for a simplex send.
+                SetPlayTone(2)
 
                 submode = 1
 
