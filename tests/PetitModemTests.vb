@@ -100,4 +100,71 @@ Public Class PetitModemTests
         Assert.Contains("PetitModem 1.0.0", about)
         Assert.Contains("Copyright (C) PetitModem", about)
     End Sub
+
+    ''' <summary>Chooses a device through the Settings menu's own handlers.</summary>
+    Private Sub PickDevice(ByVal modem As PetitModem.MainForm, ByVal menu As String, ByVal id As Integer)
+        CallMember(modem, "SettingsToolStripMenuItem_DropDownOpening", modem, EventArgs.Empty)
+        CallMember(modem, menu & "ToolStripMenuItem_DropDownOpening", modem, EventArgs.Empty)
+        Dim item = DirectCast(GetMember(modem, menu & "ToolStripMenuItem"), ToolStripMenuItem)
+        item.DropDownItems.Cast(Of ToolStripItem)().First(Function(i) CInt(i.Tag) = id).PerformClick()
+    End Sub
+
+    ''' <summary>
+    ''' Two modems on the stand-in's cables: the sender's output is the receiver's input and the
+    ''' receiver's output the sender's input. Returns the file to send.
+    ''' </summary>
+    Private Function Cabled(ByVal speed As Integer, ByRef sender As PetitModem.MainForm, ByRef receiver As PetitModem.MainForm) As String
+        Environment.SetEnvironmentVariable("WINMM_CABLE_DIR", NewFolder())
+        sender = NewModem(speed)
+        receiver = NewModem(speed)
+        PickDevice(sender, "OutputDevice", 1)
+        PickDevice(receiver, "InputDevice", 1)
+        PickDevice(receiver, "OutputDevice", 2)
+        PickDevice(sender, "InputDevice", 2)
+        Dim source = Path.Combine(dir, "data.bin")
+        File.WriteAllBytes(source, original)
+        Return source
+    End Function
+
+    <Fact>
+    Public Sub SimplexOverTheCablesGivesBackTheFile()
+        Dim sender As PetitModem.MainForm = Nothing, receiver As PetitModem.MainForm = Nothing
+        Dim source = Cabled(3, sender, receiver)
+        Dim shown = Answer("Save")
+        CallMember(receiver, "StartReceiveSimplex")
+        CallMember(sender, "StartSendSimplex", source)
+        Assert.True(Pump(Function() Idle(sender) AndAlso Idle(receiver), 120))
+
+        Assert.Contains("data.bin", shown)
+        Assert.Equal(original, File.ReadAllBytes(Path.Combine(saveDir, "data.bin")))
+    End Sub
+
+    <Fact>
+    Public Sub ArqOverTheCablesGivesBackTheFileAndBothSidesEnd()
+        Dim sender As PetitModem.MainForm = Nothing, receiver As PetitModem.MainForm = Nothing
+        Dim source = Cabled(3, sender, receiver)
+        Dim shown = Answer("Save")
+        CallMember(receiver, "StartReceiveWithRetry")
+        CallMember(sender, "StartSendWithRetry", source)
+        Assert.True(Pump(Function() Idle(sender) AndAlso Idle(receiver), 180))
+
+        Assert.Contains("data.bin", shown)
+        Assert.Equal(original, File.ReadAllBytes(Path.Combine(saveDir, "data.bin")))
+    End Sub
+
+    <Fact>
+    Public Sub StopDuringReceiveSimplexOffersWhatArrivedAsPartial()
+        Dim sender As PetitModem.MainForm = Nothing, receiver As PetitModem.MainForm = Nothing
+        Dim source = Cabled(3, sender, receiver)
+        CallMember(receiver, "StartReceiveSimplex")
+        CallMember(sender, "StartSendSimplex", source)
+        Assert.True(Pump(Function() CInt(GetMember(GetMember(receiver, "states"), "receivebytes")) > 0, 60))
+        Dim shown = Answer("Save")
+        DirectCast(GetMember(receiver, "StopButton"), Button).PerformClick()
+        DirectCast(GetMember(sender, "StopButton"), Button).PerformClick()
+        Assert.True(Pump(Function() Idle(sender) AndAlso Idle(receiver)))
+
+        Assert.Contains("data.bin.partial", shown)
+        Assert.Equal(original.Take(256), File.ReadAllBytes(Path.Combine(saveDir, "data.bin.partial")))
+    End Sub
 End Class
