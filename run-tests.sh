@@ -6,4 +6,4 @@ dotnet build tests/Tests.vbproj -c Release
 gcc -Wall -shared -fPIC -o stubs/winmm/libwinmm.so stubs/winmm/winmm.c -lpthread -ldl
 export MONO_IOMAP=all LD_LIBRARY_PATH="$PWD/stubs/winmm"
 xvfb-run -a mono "${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net472/xunit.console.exe" \
-    tests/bin/Release/net48/Tests.dll -noappdomain -parallel none
+    tests/bin/Release/net48/Tests.dll -noappdomain -parallel none -verbose

@@ -129,7 +129,8 @@ static void pace(Device *dev, uint32_t len, double *clock)
 }
 
 /* Input: reads on from pos, reopening the cable when a new one has been started. Silence comes
- * while the cable holds less than two buffers ahead, so a writer a little late leaves no gap. */
+ * while the cable holds less than two buffers ahead, so a writer a little late leaves no gap;
+ * once the writer has closed, the rest comes at once. */
 static void record(Device *dev, FILE **file, long *pos, int *streaming, WAVEHDR *hdr)
 {
     char path[512];
@@ -143,9 +144,10 @@ static void record(Device *dev, FILE **file, long *pos, int *streaming, WAVEHDR 
         *streaming = 0;
     }
     long ahead = 0;
+    int closed = *file && stat(path, &named) != 0; /* its writer has closed: nothing more comes */
     if (*file && fstat(fileno(*file), &opened) == 0)
         ahead = opened.st_size - *pos;
-    if (ahead >= 2 * (long)hdr->dwBufferLength)
+    if (ahead >= 2 * (long)hdr->dwBufferLength || closed)
         *streaming = 1;
     if (!*streaming || ahead == 0) {
         *streaming = 0;
