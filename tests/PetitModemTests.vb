@@ -139,7 +139,7 @@ Public Class PetitModemTests
         Assert.Equal(original, File.ReadAllBytes(Path.Combine(saveDir, "data.bin")))
     End Sub
 
-    <Fact(Skip:="Passes alone and with its own class, but stalls after the LZSS tests in a full run; see issue 4's note")>
+    <Fact>
     Public Sub ArqOverTheCablesGivesBackTheFileAndBothSidesEnd()
         Dim sender As PetitModem.MainForm = Nothing, receiver As PetitModem.MainForm = Nothing
         Dim source = Cabled(3, sender, receiver)

@@ -13,6 +13,7 @@
  */
 #define _GNU_SOURCE
 #include <dlfcn.h>
+#include <errno.h>
 #include <pthread.h>
 #include <stdint.h>
 #include <stdio.h>
@@ -77,17 +78,22 @@ static void cable_path(int cable, char *path, size_t size)
 }
 
 /* XplatUI.PostMessage(hwnd, msg, wParam, lParam); the device's thread joins the runtime the
- * first time and leaves it when the device closes. */
-static void post(void **thread, intptr_t hwnd, int32_t msg, void *wparam, void *lparam)
+ * first time and leaves it when the device closes. Between calls it stays in a GC-safe region:
+ * Mono's hybrid suspend would otherwise wait for it, as for managed code, while it sleeps. */
+static void post(void **thread, void **cookie, intptr_t hwnd, int32_t msg, void *wparam, void *lparam)
 {
     static void *method;
     void *(*root_domain)(void) = dlsym(RTLD_DEFAULT, "mono_get_root_domain");
     void *(*attach)(void *) = dlsym(RTLD_DEFAULT, "mono_thread_attach");
     void *(*invoke)(void *, void *, void **, void **) = dlsym(RTLD_DEFAULT, "mono_runtime_invoke");
-    if (!root_domain || !attach || !invoke)
+    void *(*enter_safe)(void **) = dlsym(RTLD_DEFAULT, "mono_threads_enter_gc_safe_region_unbalanced");
+    void (*leave_safe)(void *, void **) = dlsym(RTLD_DEFAULT, "mono_threads_exit_gc_safe_region_unbalanced");
+    if (!root_domain || !attach || !invoke || !enter_safe || !leave_safe)
         return;
     if (!*thread)
         *thread = attach(root_domain());
+    else
+        leave_safe(*cookie, (void **)&msg);
     if (!method) {
         void *(*image_loaded)(const char *) = dlsym(RTLD_DEFAULT, "mono_image_loaded");
         void *(*class_from_name)(void *, const char *, const char *) = dlsym(RTLD_DEFAULT, "mono_class_from_name");
@@ -101,6 +107,7 @@ static void post(void **thread, intptr_t hwnd, int32_t msg, void *wparam, void *
         void *args[] = {&hwnd, &msg, &wparam, &lparam};
         invoke(method, NULL, args, &exc);
     }
+    *cookie = enter_safe((void **)&msg);
 }
 
 static double now(void)
@@ -110,13 +117,12 @@ static double now(void)
     return ts.tv_sec + ts.tv_nsec / 1e9;
 }
 
+/* Sleeps to the moment t of now()'s clock, again after each signal (the runtime's GC sends some). */
 static void sleep_until(double t)
 {
-    double d = t - now();
-    if (d > 0) {
-        struct timespec ts = {(time_t)d, (long)((d - (time_t)d) * 1e9)};
-        nanosleep(&ts, NULL);
-    }
+    struct timespec ts = {(time_t)t, (long)((t - (time_t)t) * 1e9)};
+    while (clock_nanosleep(CLOCK_MONOTONIC, TIMER_ABSTIME, &ts, NULL) == EINTR)
+        ;
 }
 
 /* Keeps the device at its byte rate: returns when a buffer of len bytes would have finished. */
@@ -172,7 +178,7 @@ static void *run(void *arg)
     long pos = 0;
     int streaming = 0;
     double clock = 0;
-    void *thread = NULL;
+    void *thread = NULL, *cookie = NULL;
     cable_path(dev->cable, path, sizeof path);
     if (dev->output) {
         unlink(path);
@@ -200,7 +206,7 @@ static void *run(void *arg)
         memmove(dev->queue, dev->queue + 1, --dev->count * sizeof dev->queue[0]);
         hdr->dwFlags = (hdr->dwFlags & ~WHDR_INQUEUE) | WHDR_DONE;
         pthread_mutex_unlock(&dev->lock);
-        post(&thread, dev->hwnd, dev->output ? MM_WOM_DATA : MM_WIM_DATA, dev, hdr);
+        post(&thread, &cookie, dev->hwnd, dev->output ? MM_WOM_DATA : MM_WIM_DATA, dev, hdr);
         pthread_mutex_lock(&dev->lock);
     }
     pthread_mutex_unlock(&dev->lock);
@@ -208,9 +214,12 @@ static void *run(void *arg)
         fclose(file);
     if (dev->output)
         unlink(path);
+    void (*leave_safe)(void *, void **) = dlsym(RTLD_DEFAULT, "mono_threads_exit_gc_safe_region_unbalanced");
     void (*detach)(void *) = dlsym(RTLD_DEFAULT, "mono_thread_detach");
-    if (thread && detach)
+    if (thread) {
+        leave_safe(cookie, (void **)&path);
         detach(thread);
+    }
     return NULL;
 }
 
