@@ -126,26 +126,16 @@ Public Class PetitModemTests
         Return source
     End Function
 
-    <Fact>
-    Public Sub SimplexOverTheCablesGivesBackTheFile()
+    ''' <summary>Send Simplex to Receive Simplex, and Send w/ ARQ to Receive w/ ARQ.</summary>
+    <Theory>
+    <InlineData("Simplex")>
+    <InlineData("WithRetry")>
+    Public Sub TransferOverTheCablesGivesBackTheFileAndBothSidesEnd(ByVal kind As String)
         Dim sender As PetitModem.MainForm = Nothing, receiver As PetitModem.MainForm = Nothing
         Dim source = Cabled(3, sender, receiver)
         Dim shown = Answer("Save")
-        CallMember(receiver, "StartReceiveSimplex")
-        CallMember(sender, "StartSendSimplex", source)
-        Assert.True(Pump(Function() Idle(sender) AndAlso Idle(receiver), 120))
-
-        Assert.Contains("data.bin", shown)
-        Assert.Equal(original, File.ReadAllBytes(Path.Combine(saveDir, "data.bin")))
-    End Sub
-
-    <Fact>
-    Public Sub ArqOverTheCablesGivesBackTheFileAndBothSidesEnd()
-        Dim sender As PetitModem.MainForm = Nothing, receiver As PetitModem.MainForm = Nothing
-        Dim source = Cabled(3, sender, receiver)
-        Dim shown = Answer("Save")
-        CallMember(receiver, "StartReceiveWithRetry")
-        CallMember(sender, "StartSendWithRetry", source)
+        CallMember(receiver, "StartReceive" & kind)
+        CallMember(sender, "StartSend" & kind, source)
         Assert.True(Pump(Function() Idle(sender) AndAlso Idle(receiver), 180))
 
         Assert.Contains("data.bin", shown)
