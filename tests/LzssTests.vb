@@ -58,6 +58,31 @@ Public Class LzssTests
     End Sub
 
     <Fact>
+    Public Sub WhiteImageWithANoisyFootTakesTheWidestLengthFieldAndComesBack()
+        ' 64 white rows grow the length field to 12 bits; the noisy foot keeps the minimum match at 3.
+        Dim rnd As New Random(5)
+        Dim palette = Enumerable.Range(0, 8).Select(Function(i) Color.FromArgb(rnd.Next(256), rnd.Next(256), rnd.Next(256))).ToArray()
+        Using bmp As New Bitmap(64, 66)
+            For y = 0 To 65
+                For x = 0 To 63
+                    bmp.SetPixel(x, y, If(y < 64, Color.White, palette(rnd.Next(8))))
+                Next
+            Next
+            bmp.Save(Path.Combine(dir, "foot.png"), Imaging.ImageFormat.Png)
+        End Using
+        CallMember(form, "Img2Pzg", Path.Combine(dir, "foot.png"))
+        Assert.Equal(12, CInt(Bytes("foot.PZG")(13)))
+        Drop("foot.PZG")
+
+        Using original As New Bitmap(Path.Combine(dir, "foot.png")), back As New Bitmap(Path.Combine(dir, "foot.PNG"))
+            For x = 0 To 63
+                Dim expected = CallMember(form, "ConvertFromPetitColor", CallMember(form, "ConvertToPetitColor", original.GetPixel(x, 65)))
+                Assert.Equal(DirectCast(expected, Color).ToArgb(), back.GetPixel(x, 65).ToArgb())
+            Next
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TextAndDataRoundTripInOneDrop()
         Dim text = String.Concat(Enumerable.Repeat("PRINT ""にゃ～ん"" 10 20 30" & vbCrLf, 40)) & "END"
         File.WriteAllText(Path.Combine(dir, "prog.txt"), text, New Text.UTF8Encoding(False))

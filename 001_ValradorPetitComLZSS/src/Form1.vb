@@ -362,10 +362,10 @@ Public Class Form1
             If buf_lz_p1.Count < buf_lz.Count Then
                 Do While buf_lz_p1.Count < buf_lz.Count
                     default_matchsize_bits += 1
+                    buf_lz = buf_lz_p1
                     If default_matchsize_bits >= 12 Then
                         Exit Do
                     End If
-                    buf_lz = buf_lz_p1
                     buf_lz_p1 = LZ(buf, 12, default_matchsize_bits + 1, default_mincompresssize)
                 Loop
             Else
