@@ -95,6 +95,14 @@ Public Class PetitModemTests
     End Sub
 
     <Fact>
+    Public Sub RaisedCosineTapWhereItsDenominatorIsZeroTakesItsLimit()
+        ' At 9600 Hz and 1200 baud with roll-off 1, 1 - fn² is exactly zero at tap 4.
+        Dim fir = DirectCast(CallMember(NewModem(3), "CreateRaisedCosineFirTable", 9600UI, 1200, 1.0), Double())
+        Assert.All(fir, Sub(tap) Assert.False(Double.IsInfinity(tap) OrElse Double.IsNaN(tap)))
+        Assert.Equal(0.5, fir(fir.Length \ 2 + 4), 12)
+    End Sub
+
+    <Fact>
     Public Sub AboutNamesTheProgramAndExitEndsIt()
         Dim about = RunAboutAndExit("PetitModem.exe")
         Assert.Contains("PetitModem 1.0.0", about)

@@ -547,9 +547,9 @@ Partial Public Class MainForm
             Dim fn As Double = 2.0 * rolloff * n * symbolrate / samplerate
 
             Dim fir_ As Double
-            ' d and 1 − fn² reach zero at the same n, where the formula is 0/0. π/4 · sinc is its
-            ' limit there.
-            If d = 0 Then
+            ' 1 − fn² reaches zero where d does, and the formula is 0/0; in floating point d is only
+            ' near zero there, so the test is on fn. π/4 · sinc is its limit there.
+            If fn * fn = 1 Then
                 fir_ = PI * sinc / 4
             Else
                 fir_ = sinc * d / (1 - fn * fn)
