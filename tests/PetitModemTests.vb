@@ -30,7 +30,10 @@ Public Class PetitModemTests
     Private Function SendToWav(ByVal modem As PetitModem.MainForm, ByVal wavName As String) As String
         Dim source = Path.Combine(dir, "data.bin")
         File.WriteAllBytes(source, original)
-        CallMember(modem, "StartSendToWAVFile", source)
+        ' Another program holds the file open for reading only.
+        Using held As New FileStream(source, FileMode.Open, FileAccess.Read, FileShare.Read)
+            CallMember(modem, "StartSendToWAVFile", source)
+        End Using
         Assert.True(Pump(Function() Idle(modem)))
         Return Path.Combine(dir, wavName)
     End Function
@@ -143,7 +146,9 @@ Public Class PetitModemTests
         Dim source = Cabled(3, sender, receiver)
         Dim shown = Answer("Save")
         CallMember(receiver, "StartReceive" & kind)
-        CallMember(sender, "StartSend" & kind, source)
+        Using held As New FileStream(source, FileMode.Open, FileAccess.Read, FileShare.Read)
+            CallMember(sender, "StartSend" & kind, source)
+        End Using
         Assert.True(Pump(Function() Idle(sender) AndAlso Idle(receiver), 180))
 
         Assert.Contains("data.bin", shown)

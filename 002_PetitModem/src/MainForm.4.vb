@@ -237,7 +237,7 @@ Partial Public Class MainForm
         mode = RunModeType.SendSimplex
         Me.UseWaitCursor = True
 
-        Using fs As New System.IO.FileStream(filename, IO.FileMode.Open)
+        Using fs As New System.IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read)
             Dim fi As New System.IO.FileInfo(filename)
             states.filesize = fi.Length
             ' New Byte(65536) holds 65537 bytes; this is only the read chunk size.
@@ -383,7 +383,7 @@ Partial Public Class MainForm
 
         states.filename = System.IO.Path.GetFileName(filename)
         states.sendpacketnum = 0
-        Using fs As New System.IO.FileStream(filename, IO.FileMode.Open)
+        Using fs As New System.IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read)
             Dim fi As New System.IO.FileInfo(filename)
             states.filesize = fi.Length
             Dim tmp As Byte() = New Byte(65536) {}
@@ -467,7 +467,7 @@ Partial Public Class MainForm
 
         states.filename = System.IO.Path.GetFileName(filename)
         states.sendpacketnum = 0
-        Using fs As New System.IO.FileStream(filename, IO.FileMode.Open)
+        Using fs As New System.IO.FileStream(filename, IO.FileMode.Open, IO.FileAccess.Read)
             Dim fi As New System.IO.FileInfo(filename)
             states.filesize = fi.Length
             Dim tmp As Byte() = New Byte(65536) {}
