@@ -368,7 +368,7 @@ Partial Public Class MainForm
 
             filename = OpenFileDialog1.FileName
 
-            If System.IO.File.Exists(filename & ".wav") Then
+            If System.IO.File.Exists(filename & "." & Val(ComboBoxSpeed.Text) & ".wav") Then
                 If MessageBox.Show("wav file exists. overwrite?", "alert", MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button2) <> Windows.Forms.DialogResult.OK Then
                     Return
                 End If
@@ -727,7 +727,7 @@ CONTINUE_PROC:
             StopRecord()
 
             ' Data is saved even if the transfer was incomplete. Nothing is saved if no bytes
-            ' arrived, and the error is shown only when the transfer finished with zero bytes.
+            ' arrived, and the error is shown when the transfer stopped before it finished.
             If states.receivebytes > 0 Then
                 If states.receivefin Then
                     SaveFileDialog1.FileName = states.filename
@@ -744,7 +744,7 @@ CONTINUE_PROC:
                     End Using
                 End If
             Else
-                If states.receivefin Then
+                If Not states.receivefin Then
                     MessageBox.Show("Cannot Receive File Information", "Error")
                 End If
             End If
@@ -867,7 +867,7 @@ CONTINUE_PROC:
                     End Using
                 End If
             Else
-                If states.receivefin Then
+                If Not states.receivefin Then
                     MessageBox.Show("Cannot Receive File Information", "Error")
                 End If
             End If

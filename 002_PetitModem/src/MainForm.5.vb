@@ -222,7 +222,7 @@ Partial Public Class MainForm
                     End Using
                 End If
             Else
-                If states.receivefin Then
+                If Not states.receivefin Then
                     MessageBox.Show("Cannot Receive File Information", "Error")
                 End If
             End If
