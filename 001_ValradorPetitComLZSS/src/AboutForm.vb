@@ -4,8 +4,8 @@ Public Class AboutForm
 
     Private Sub AboutForm_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Load
         Dim asm As [Assembly] = [Assembly].GetEntryAssembly()
-        Dim name As Object = asm.GetName()
-        Dim versionStr As String = DirectCast(name, AssemblyName).Version.ToString(3)
+        Dim name As AssemblyName = asm.GetName()
+        Dim versionStr As String = name.Version.ToString(3)
         ' Each attribute lookup indexes (0), so the assembly must carry that attribute or Load
         ' throws.
         Dim progName As String = DirectCast(asm.GetCustomAttributes(GetType(AssemblyProductAttribute), False)(0), AssemblyProductAttribute).Product

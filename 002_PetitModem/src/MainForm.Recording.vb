@@ -220,8 +220,8 @@ Partial Public Class MainForm
                     wi_timecount += 1
                     ' The time count wraps after one second of decimated samples so the sine
                     ' arguments stay small.
-                    If wi_timecount >= CDbl(wi_fmt.nSamplesPerSec) / wi_resample Then
-                        wi_timecount -= CDbl(wi_fmt.nSamplesPerSec) / wi_resample
+                    If wi_timecount >= wi_fmt.nSamplesPerSec / wi_resample Then
+                        wi_timecount -= wi_fmt.nSamplesPerSec / wi_resample
                     End If
 
                     wi_bittime += 1
@@ -366,8 +366,8 @@ Partial Public Class MainForm
                         'JP: データシンボル(1/2～) 
                         'JP: gardner法 
                         'EN: gardner method
-                        Dim gardner_dvc As Double = dd_c + (wi_vc - dd_c) * (wi_bittime - CDbl(wi_symbolwidth) / 2)
-                        Dim gardner_dvs As Double = dd_s + (wi_vs - dd_s) * (wi_bittime - CDbl(wi_symbolwidth) / 2)
+                        Dim gardner_dvc As Double = dd_c + (wi_vc - dd_c) * (wi_bittime - wi_symbolwidth / 2)
+                        Dim gardner_dvs As Double = dd_s + (wi_vs - dd_s) * (wi_bittime - wi_symbolwidth / 2)
                         ' The mid-symbol values are rotated by π/8 before they serve as the
                         ' Gardner factor.
                         wi_gardner_s1 = gardner_dvs * Math.Cos(PI / 8) + gardner_dvc * Math.Sin(PI / 8)

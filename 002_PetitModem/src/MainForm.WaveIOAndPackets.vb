@@ -223,7 +223,7 @@ Partial Public Class MainForm
 
         Dim buf As Short()
         If (wo_playbuf.Count > 0) Then
-            Dim buf_in As UShort() = CType(wo_playbuf(0), UShort())
+            Dim buf_in As UShort() = wo_playbuf(0)
             wo_playbuf.RemoveAt(0)
 
             Dim bufs As List(Of Short) = New List(Of Short)
@@ -248,16 +248,16 @@ Partial Public Class MainForm
                     Dim i = 0
                     Dim j = 0
                     Dim w = buf_in(i)
-                    wo_phase += freqs(CInt((w And 1))) * wo_bittime
+                    wo_phase += freqs(w And 1) * wo_bittime
 
                     Do
                         bufs.Add(CShort(Math.Sin(wo_phase) * Short.MaxValue))
                         wo_bittime += 1
                         If (wo_bittime < wo_symbolwidth) Then
-                            wo_phase += freqs(CInt(w And 1))
+                            wo_phase += freqs(w And 1)
                         Else
                             wo_bittime -= wo_symbolwidth
-                            wo_phase += freqs(CInt((w And 1))) * (1 - wo_bittime)
+                            wo_phase += freqs(w And 1) * (1 - wo_bittime)
                             w = w >> 1
                             j += 1
                             If (j >= 10) Then
@@ -268,7 +268,7 @@ Partial Public Class MainForm
                                 End If
                                 w = buf_in(i)
                             End If
-                            wo_phase += freqs(CInt(w And 1)) * wo_bittime
+                            wo_phase += freqs(w And 1) * wo_bittime
                         End If
                     Loop
 
@@ -279,7 +279,7 @@ Partial Public Class MainForm
                     Dim i = 0
                     Dim j = 0
                     Dim w = buf_in(i)
-                    wo_phase1 += shifts(CInt(w And 3))
+                    wo_phase1 += shifts(w And 3)
                     If wo_phase1 > 7.0 Then  'To prevent overflow
                         wo_phase1 -= 2 * Math.PI
                     End If
@@ -315,7 +315,7 @@ Partial Public Class MainForm
                         wo_bittime += 1
                         If wo_bittime >= wo_symbolwidth Then       ' Completed to modulate two bits
                             wo_bittime -= wo_symbolwidth
-                            w = CType(w >> 2, UShort)
+                            w = w >> 2
                             j += 2
                             If j >= 10 Then
                                 j = 0
@@ -325,7 +325,7 @@ Partial Public Class MainForm
                                 End If
                                 w = buf_in(i)
                             End If
-                            wo_phase1 += shifts(CInt(w And 3))
+                            wo_phase1 += shifts(w And 3)
                             If wo_phase1 > 7.0 Then  'To prevent overflow
                                 wo_phase1 -= 2 * Math.PI
                             End If
@@ -473,7 +473,7 @@ Partial Public Class MainForm
             End If
             buf_out = New UShort(l - 1) {}
             For i As Integer = 0 To buf_out.Length - 1
-                buf_out(i) = CType(&H2AA, UShort)
+                buf_out(i) = &H2AAUS
             Next
             wo_playbuf.Add(buf_out)
             j += buf_out.Length
@@ -494,30 +494,30 @@ Partial Public Class MainForm
     Private Function CreateInitialPacket(ByVal st As StateHolder, ByVal framesize As Integer, ByVal headersize As Integer) As Byte()
         Dim buf As Byte() = New Byte(framesize + 1 + 2 + 2 - 1) {}
 
-        buf(0) = CType(&HFF, Byte)
-        buf(1) = CType(&H0, Byte)
-        buf(2) = CType(&H0, Byte)
+        buf(0) = &HFF
+        buf(1) = &H0
+        buf(2) = &H0
         Array.Copy(BitConverter.GetBytes(CInt(st.filesize)), 0, buf, 3, 4)
         st.filenamebuf = Encoding.ASCII.GetBytes(st.filename)
         If wo_mode = ModulationType.FSK75bps Then
-            buf(7) = CType(&H74, Byte)
-            buf(8) = CType(&H65, Byte)
-            buf(9) = CType(&H73, Byte)
-            buf(10) = CType(&H74, Byte)
-            buf(11) = CType(&H0, Byte)
+            buf(7) = &H74
+            buf(8) = &H65
+            buf(9) = &H73
+            buf(10) = &H74
+            buf(11) = &H0
         ElseIf (st.filenamebuf.Length >= 14) Then
             Array.Copy(st.filenamebuf, 0, buf, 7, 14)
-            buf(21) = CType(&H0, Byte)
+            buf(21) = &H0
         Else
             Array.Copy(st.filenamebuf, 0, buf, 7, st.filenamebuf.Length)
-            buf(st.filenamebuf.Length + 7) = CType(&H0, Byte)
+            buf(st.filenamebuf.Length + 7) = &H0
         End If
 
-        Dim crc As UShort = CType(&HFFFF, UShort)
+        Dim crc As UShort = &HFFFFUS
         For i As Integer = 1 To framesize + 2
-            crc = CUShort(crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8))
+            crc = crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8)
         Next
-        crc = crc Xor CUShort(&HFFFF)
+        crc = crc Xor &HFFFFUS
         buf(framesize + 3) = CType((crc Mod 256), Byte)
         buf(framesize + 4) = CType((crc \ 256), Byte)
 
@@ -530,7 +530,7 @@ Partial Public Class MainForm
 
         Dim lbuf As List(Of Byte) = New List(Of Byte)
         For i As Integer = 0 To headersize - 1
-            lbuf.Add(CType(&HFF, Byte))
+            lbuf.Add(&HFF)
         Next
         lbuf.AddRange(buf)
 
@@ -544,16 +544,16 @@ Partial Public Class MainForm
 
         Dim buf As Byte() = New Byte(framesize + 1 + 2 + 2 - 1) {}
 
-        buf(0) = CType(&HFF, Byte)
+        buf(0) = &HFF
         buf(1) = CType((packetnum Mod 255), Byte)
         buf(2) = CType((packetnum \ 255), Byte)
         Array.Copy(data, 0, buf, 3, data.Length)
 
         Dim crc As UShort = st.crcdef
         For i As Integer = 1 To framesize + 2
-            crc = CUShort(crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8))
+            crc = crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8)
         Next
-        crc = crc Xor CUShort(&HFFFF)
+        crc = crc Xor &HFFFFUS
         buf(framesize + 3) = CType((crc Mod 256), Byte)
         buf(framesize + 4) = CType((crc \ 256), Byte)
 
@@ -564,7 +564,7 @@ Partial Public Class MainForm
 
         Dim lbuf As List(Of Byte) = New List(Of Byte)
         For i As Integer = 0 To headersize - 1
-            lbuf.Add(CType(&HFF, Byte))
+            lbuf.Add(&HFF)
         Next
         lbuf.AddRange(buf)
 
@@ -574,17 +574,17 @@ Partial Public Class MainForm
     Private Function CreateRequestPacket(ByVal packetnums As Integer(), ByVal headersize As Integer) As Byte()
         Dim buf As Byte() = New Byte(1 + packetnums.Count * 2 + 2) {}
 
-        buf(0) = CType(&HFF, Byte)
+        buf(0) = &HFF
         Dim k As Integer = 1
-        Dim crc As UShort = CType(&HFFFF, UShort)
+        Dim crc As UShort = &HFFFFUS
         For j As Integer = 0 To packetnums.Count - 1
             buf(k) = CType((packetnums(j) Mod 255), Byte)
             buf(k + 1) = CType((packetnums(j) \ 255), Byte)
-            crc = CUShort(crctable((crc Xor buf(k)) And &HFF) Xor (crc >> 8))
-            crc = CUShort(crctable((crc Xor buf(k + 1)) And &HFF) Xor (crc >> 8))
+            crc = crctable((crc Xor buf(k)) And &HFF) Xor (crc >> 8)
+            crc = crctable((crc Xor buf(k + 1)) And &HFF) Xor (crc >> 8)
             k += 2
         Next
-        crc = crc Xor CUShort(&HFFFF)
+        crc = crc Xor &HFFFFUS
         buf(k) = CType((crc Mod 256), Byte)
         buf(k + 1) = CType((crc \ 256), Byte)
 
@@ -595,7 +595,7 @@ Partial Public Class MainForm
 
         Dim lbuf As List(Of Byte) = New List(Of Byte)
         For i As Integer = 0 To headersize - 1
-            lbuf.Add(CType(&HFF, Byte))
+            lbuf.Add(&HFF)
         Next
         lbuf.AddRange(buf)
 
@@ -608,10 +608,10 @@ Partial Public Class MainForm
         Dim buf As Byte()
         Dim lbuf As List(Of Integer)
         Do
-            Do While st.protocolbuf.Count > 0 AndAlso st.protocolbuf(0) <> CType(&HFF, Byte)
+            Do While st.protocolbuf.Count > 0 AndAlso st.protocolbuf(0) <> &HFF
                 st.protocolbuf.RemoveAt(0)
             Loop
-            Do While st.protocolbuf.Count > 1 AndAlso st.protocolbuf(1) = CType(&HFF, Byte)
+            Do While st.protocolbuf.Count > 1 AndAlso st.protocolbuf(1) = &HFF
                 st.protocolbuf.RemoveAt(0)
             Loop
 
@@ -625,17 +625,17 @@ Partial Public Class MainForm
                     dstr += buf(i).ToString("X2") + " "
                 Next
 
-                Dim crc As UShort = CType(&HFFFF, UShort)
+                Dim crc As UShort = &HFFFFUS
                 For i As Integer = 1 To buf.Length - 1 - 2
-                    crc = CUShort(crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8))
+                    crc = crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8)
                 Next
-                crc = crc Xor CUShort(&HFFFF)
+                crc = crc Xor &HFFFFUS
 
                 lbuf = New List(Of Integer)
                 For i As Integer = 0 To packetcount - 1
-                    Dim d As Integer = CInt(buf(1 + i * 2) + buf(2 + i * 2) * 255)
+                    Dim d As Integer = buf(1 + i * 2) + buf(2 + i * 2) * 255
                     If d <> &HFEFF Then
-                        lbuf.Add(CInt(buf(1 + i * 2) + buf(2 + i * 2) * 255))
+                        lbuf.Add(d)
                     End If
                 Next
 
@@ -660,10 +660,10 @@ Partial Public Class MainForm
         Dim packetnum As Integer
         Dim buf As Byte()
         Do
-            Do While st.protocolbuf.Count > 0 AndAlso st.protocolbuf(0) <> CType(&HFF, Byte)
+            Do While st.protocolbuf.Count > 0 AndAlso st.protocolbuf(0) <> &HFF
                 st.protocolbuf.RemoveAt(0)
             Loop
-            Do While st.protocolbuf.Count > 1 AndAlso st.protocolbuf(1) = CType(&HFF, Byte)
+            Do While st.protocolbuf.Count > 1 AndAlso st.protocolbuf(1) = &HFF
                 st.protocolbuf.RemoveAt(0)
             Loop
 
@@ -676,16 +676,16 @@ Partial Public Class MainForm
                     dstr += buf(i).ToString("X2") + " "
                 Next
 
-                packetnum = CInt(buf(1) + buf(2) * 255)
+                packetnum = buf(1) + buf(2) * 255
                 If (packetnum = 0) Then
-                    crc = CType(&HFFFF, UShort)
+                    crc = &HFFFFUS
                 Else
                     crc = st.crcdef
                 End If
                 For i As Integer = 1 To buf.Length - 2 - 1
-                    crc = CUShort(crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8))
+                    crc = crctable((crc Xor buf(i)) And &HFF) Xor (crc >> 8)
                 Next
-                crc = crc Xor CUShort(&HFFFF)
+                crc = crc Xor &HFFFFUS
                 If crc <> BitConverter.ToUInt16(buf, framesize + 1 + 2 + 2 - 2) Then
                     If packetnum > 0 AndAlso packetnum <= st.maxpacketsnum Then
                         If Not st.packets.ContainsKey(packetnum) Then
@@ -745,7 +745,7 @@ Partial Public Class MainForm
             End If
 
             For i As Integer = st.filecontents.Count To ((packetnum - 1) * framesize + len) - 1
-                st.filecontents.Add(CType(&H3F, Byte))
+                st.filecontents.Add(&H3F)
             Next
 
             For i As Integer = 0 To len - 1
