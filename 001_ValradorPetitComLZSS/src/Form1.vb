@@ -477,8 +477,8 @@ Public Class Form1
             End Using
         End Using
         Using bmp As New Bitmap(w, h, Imaging.PixelFormat.Format32bppArgb)
-            Dim pp As Integer, eatpoint As Integer, eat As UInt16
-            pp = 0 : eatpoint = 0
+            Dim pp As Integer, eat As UInt16
+            pp = 0
             For y As Integer = 0 To h - 1
                 For x As Integer = 0 To w - 1
                     ' Stops filling once the data runs out; Exit For leaves only the row loop, so

@@ -1,11 +1,6 @@
 Imports System.Runtime.InteropServices
 
 Partial Public Class MainForm
-    Inherits System.Windows.Forms.Form
-
-#Region "Defined State Object"
-
-#End Region
 
     ''' <summary>
     ''' Starts an ARQ receive session. The receiver drives the exchange: it sends request packets on
@@ -288,7 +283,7 @@ Partial Public Class MainForm
 
         For Each devid As Integer In devs
             Dim caps As New WAVEINCAPS
-            Dim ret As Integer = waveInGetDevCaps(devid, caps, Marshal.SizeOf(caps))
+            waveInGetDevCaps(devid, caps, Marshal.SizeOf(caps))
 
             Dim mi As New ToolStripMenuItem
             mi.Text = caps.szPname
@@ -332,7 +327,7 @@ Partial Public Class MainForm
 
         For Each devid As Integer In devs
             Dim caps As New WAVEOUTCAPS
-            Dim ret As Integer = waveOutGetDevCaps(devid, caps, Marshal.SizeOf(caps))
+            waveOutGetDevCaps(devid, caps, Marshal.SizeOf(caps))
 
             Dim mi As New ToolStripMenuItem
             mi.Text = caps.szPname

@@ -1,7 +1,6 @@
 Imports System.Runtime.InteropServices
 
 Partial Public Class MainForm
-    Inherits System.Windows.Forms.Form
 
 #Region "JP: 録音周りのコード" 'EN: codes around recording
 
@@ -216,7 +215,6 @@ Partial Public Class MainForm
                     Dim v As Double = (dvd - dvs - wi_dmk / 2 + wi_dsp / 2) / (wi_dmk + wi_dsp + 0.0001) * 2
 
                     'JP: アイパターン表示 'EN: Display eye pattern
-                    Dim c_ As Color = Color.Red
                     wi_timecount += 1
                     ' The time count wraps after one second of decimated samples so the sine
                     ' arguments stay small.
@@ -298,7 +296,7 @@ Partial Public Class MainForm
                     If relbittime > 0.5 Then
                         relbittime -= 1
                     End If
-                    WriteDiagram(relbittime, v / 2, c_)
+                    WriteDiagram(relbittime, v / 2, Color.Red)
 
                     ' With 128 the fade runs on every 129th call; the PSK branch uses 1024.
                     FadeDiagram(128)
@@ -353,8 +351,7 @@ Partial Public Class MainForm
                         dd_s += wi_fir(i) * wi_ds1(wi_ds1.Count - wi_fir.Count + i)
                     Next
 
-                    Dim c_ As Color = Color.Red
-                    Dim c2_ As Color = Color.Blue
+                    Dim pointcolor As Color = Color.Blue
 
                     'JP: ωは連続で更新されるが周波数誤差には影響しない(直交検波時に常に元に戻される)  
                     'EN: ϖ is continuously updated, which does not affect the frequency error (always reset when orthogonal detection occurs)
@@ -372,7 +369,7 @@ Partial Public Class MainForm
                         ' Gardner factor.
                         wi_gardner_s1 = gardner_dvs * Math.Cos(PI / 8) + gardner_dvc * Math.Sin(PI / 8)
                         wi_gardner_c1 = gardner_dvc * Math.Cos(PI / 8) - gardner_dvs * Math.Sin(PI / 8)
-                        c2_ = Color.Aqua
+                        pointcolor = Color.Aqua
                     ElseIf wi_bittime >= wi_symbolwidth Then 'JP: データ決定 
                         'EN: data determination
                         Dim gardner_dvc As Double = dd_c + (wi_vc - dd_c) * (wi_bittime - wi_symbolwidth)
@@ -462,7 +459,7 @@ Partial Public Class MainForm
                             End If
                             WriteDiagram(gardner_dvc * 1.5, gardner_dvs * 1.5, Color.White)
                         Else
-                            c2_ = Color.Aqua
+                            pointcolor = Color.Aqua
                         End If
 
                         ' wi_bittime2 alternates between 0 and 1, so the PSK eye shows two symbols
@@ -481,7 +478,7 @@ Partial Public Class MainForm
                     Dim relbittime As Single = wi_bittime / wi_symbolwidth + wi_bittime2
                     WriteDiagram(relbittime - 1, dd_s / 2 + 0.5, Color.Orange)
                     WriteDiagram(relbittime - 1, dd_c / 2 - 0.5, Color.Red)
-                    WriteDiagram(dd_c * 1.5, dd_s * 1.5, c2_)
+                    WriteDiagram(dd_c * 1.5, dd_s * 1.5, pointcolor)
 
                     FadeDiagram(1024)
 

@@ -1,5 +1,4 @@
 Partial Public Class MainForm
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' The order here must match the order of the ComboBoxSpeed items. Any other index, including
@@ -552,8 +551,6 @@ Partial Public Class MainForm
                 If packetnums.Count = 0 Then GoTo CONTINUE_PROC
 
                 states.protocolbuf.Clear()
-                For i As Integer = 0 To packetnums.Count - 1
-                Next
 
 
                 SetPlayTone(10)

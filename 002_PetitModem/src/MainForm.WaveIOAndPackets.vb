@@ -9,7 +9,6 @@ Imports System.Collections.Generic
 Imports System.Windows.Forms
 
 Partial Public Class MainForm
-    Inherits System.Windows.Forms.Form
 
     ''' <summary>
     ''' Opens the record side: the WAV file when a name is given, else InputDeviceID with its
@@ -303,8 +302,6 @@ Partial Public Class MainForm
                             sig1 = sig1 + (wo_buf1.Item(k) * rrc_11025_1200_08(k))
                             sig2 = sig2 + (wo_buf2.Item(k) * rrc_11025_1200_08(k))
                         Next
-                        sig1 = sig1
-                        sig2 = sig2
 
                         Dim val1 = (Math.Cos(wo_phase) * sig1 + Math.Sin(wo_phase) * sig2) * 30000 * wo_symbolwidth * 0.71
                         bufs.Add(CShort(val1))
@@ -523,11 +520,6 @@ Partial Public Class MainForm
 
         st.crcdef = crc
 
-        Dim dstr As String = ""
-        For j As Integer = 0 To buf.Count - 1
-            dstr += buf(j).ToString("X2") + " "
-        Next
-
         Dim lbuf As List(Of Byte) = New List(Of Byte)
         For i As Integer = 0 To headersize - 1
             lbuf.Add(&HFF)
@@ -557,11 +549,6 @@ Partial Public Class MainForm
         buf(framesize + 3) = CType((crc Mod 256), Byte)
         buf(framesize + 4) = CType((crc \ 256), Byte)
 
-        Dim dstr As String = ""
-        For j As Integer = 0 To buf.Count - 1
-            dstr += buf(j).ToString("X2") + " "
-        Next
-
         Dim lbuf As List(Of Byte) = New List(Of Byte)
         For i As Integer = 0 To headersize - 1
             lbuf.Add(&HFF)
@@ -587,11 +574,6 @@ Partial Public Class MainForm
         crc = crc Xor &HFFFFUS
         buf(k) = CType((crc Mod 256), Byte)
         buf(k + 1) = CType((crc \ 256), Byte)
-
-        Dim dstr As String = ""
-        For j As Integer = 0 To buf.Count() - 1
-            dstr += buf(j).ToString("X2") + " "
-        Next
 
         Dim lbuf As List(Of Byte) = New List(Of Byte)
         For i As Integer = 0 To headersize - 1
@@ -619,11 +601,6 @@ Partial Public Class MainForm
                 buf = New Byte(1 + 2 * packetcount + 2 - 1) {}
                 st.protocolbuf.CopyTo(0, buf, 0, buf.Length)
                 st.protocolbuf.RemoveAt(0)
-
-                Dim dstr As String = ""
-                For i As Integer = 0 To buf.Length - 1
-                    dstr += buf(i).ToString("X2") + " "
-                Next
 
                 Dim crc As UShort = &HFFFFUS
                 For i As Integer = 1 To buf.Length - 1 - 2
@@ -670,11 +647,6 @@ Partial Public Class MainForm
             If st.protocolbuf.Count >= framesize + 1 + 2 + 2 Then
                 buf = New Byte(framesize + 1 + 2 + 2 - 1) {}
                 st.protocolbuf.CopyTo(0, buf, 0, buf.Length)
-
-                Dim dstr As String = ""
-                For i As Integer = 0 To buf.Length - 1
-                    dstr += buf(i).ToString("X2") + " "
-                Next
 
                 packetnum = buf(1) + buf(2) * 255
                 If (packetnum = 0) Then
