@@ -231,15 +231,15 @@ Partial Public Class MainForm
                     Dim freqs As Double()
                     Select Case wo_mode
                         Case ModulationType.FSK75bps
-                            freqs = New Double() {2 * Math.PI * 450.0 / 11025.0, 2 * Math.PI * 390.0 / 11025.0}
+                            freqs = New Double() {2 * Math.PI * 450.0 / def_samplerate, 2 * Math.PI * 390.0 / def_samplerate}
                         Case ModulationType.FSK300bps_1080Hz
-                            freqs = New Double() {2 * Math.PI * 1180 / 11025.0, 2 * Math.PI * 980 / 11025.0}
+                            freqs = New Double() {2 * Math.PI * 1180 / def_samplerate, 2 * Math.PI * 980 / def_samplerate}
                         Case ModulationType.FSK300bps_1750Hz
-                            freqs = New Double() {2 * Math.PI * 1850 / 11025.0, 2 * Math.PI * 1650 / 11025.0}
+                            freqs = New Double() {2 * Math.PI * 1850 / def_samplerate, 2 * Math.PI * 1650 / def_samplerate}
                         Case ModulationType.FSK600bps
-                            freqs = New Double() {2 * Math.PI * 1700.0 / 11025.0, 2 * Math.PI * 1300.0 / 11025.0}
+                            freqs = New Double() {2 * Math.PI * 1700.0 / def_samplerate, 2 * Math.PI * 1300.0 / def_samplerate}
                         Case ModulationType.FSK1200bps
-                            freqs = New Double() {2 * Math.PI * 2100.0 / 11025.0, 2 * Math.PI * 1300.0 / 11025.0}
+                            freqs = New Double() {2 * Math.PI * 2100.0 / def_samplerate, 2 * Math.PI * 1300.0 / def_samplerate}
                         Case Else
                             Throw New Exception()
                     End Select
@@ -272,7 +272,7 @@ Partial Public Class MainForm
                     Loop
 
                 Case ModulationType.PSK2400bps
-                    Dim phaseS = 2 * Math.PI * 1800.0 / 11025.0 'carrier
+                    Dim phaseS = 2 * Math.PI * 1800.0 / def_samplerate 'carrier
 
                     Dim shifts = New Double() {2 * Math.PI * 1 / 8, 2 * Math.PI * 7 / 8, 2 * Math.PI * 3 / 8, 2 * Math.PI * 5 / 8}
                     Dim i = 0
@@ -403,15 +403,15 @@ Partial Public Class MainForm
         Dim bits As Integer
         Select Case wo_mode
             Case ModulationType.FSK75bps
-                bits = CInt(Math.Floor(4096 / (11025 / 75) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 75) / 10))
             Case ModulationType.FSK300bps_1080Hz, ModulationType.FSK300bps_1750Hz
-                bits = CInt(Math.Floor(4096 / (11025 / 300) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 300) / 10))
             Case ModulationType.FSK600bps
-                bits = CInt(Math.Floor(4096 / (11025 / 600) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 600) / 10))
             Case ModulationType.FSK1200bps
-                bits = CInt(Math.Floor(4096 / (11025 / 1200) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 1200) / 10))
             Case ModulationType.PSK2400bps
-                bits = CInt(Math.Floor(4096 / (11025 / 2400) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 2400) / 10))
             Case Else
                 Throw New Exception()
         End Select
@@ -448,15 +448,15 @@ Partial Public Class MainForm
         Dim bits As Integer
         Select Case wo_mode
             Case ModulationType.FSK75bps
-                bits = CInt(Math.Floor(4096 / (11025 / 75) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 75) / 10))
             Case ModulationType.FSK300bps_1080Hz, ModulationType.FSK300bps_1750Hz
-                bits = CInt(Math.Floor(4096 / (11025 / 300) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 300) / 10))
             Case ModulationType.FSK600bps
-                bits = CInt(Math.Floor(4096 / (11025 / 600) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 600) / 10))
             Case ModulationType.FSK1200bps
-                bits = CInt(Math.Floor(4096 / (11025 / 1200) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 1200) / 10))
             Case ModulationType.PSK2400bps
-                bits = CInt(Math.Floor(4096 / (11025 / 2400) / 10))
+                bits = CInt(Math.Floor(4096 / (def_samplerate / 2400) / 10))
             Case Else
                 Throw New Exception()
         End Select
