@@ -477,15 +477,15 @@ Public Class Form1
             End Using
         End Using
         Using bmp As New Bitmap(w, h, Imaging.PixelFormat.Format32bppArgb)
-            Dim pp As Integer, eat As UInt16
+            Dim pp As Integer, c As UInt16
             pp = 0
             For y As Integer = 0 To h - 1
                 For x As Integer = 0 To w - 1
                     ' Stops filling once the data runs out; Exit For leaves only the row loop, so
                     ' each later row is skipped in turn.
                     If pp >= buf_lz.Count Then Exit For
-                    eat = buf_lz(pp) + buf_lz(pp + 1) * 256US
-                    bmp.SetPixel(x, y, ConvertFromPetitColor(eat))
+                    c = buf_lz(pp) + buf_lz(pp + 1) * 256US
+                    bmp.SetPixel(x, y, ConvertFromPetitColor(c))
                     pp += 2
                 Next
             Next
@@ -690,14 +690,14 @@ Public Class Form1
         Using fs As New FileStream(filename, FileMode.Open, FileAccess.Read)
             Using br As New BinaryReader(fs)
 
-                Dim buf_lz_long As New List(Of Byte)
+                Dim buf As New List(Of Byte)
                 Dim windowsize_bits, maxmatchsize_bits As Byte
                 windowsize_bits = 10
                 maxmatchsize_bits = 5
                 Do While br.BaseStream.Position < br.BaseStream.Length
-                    buf_lz_long.Add(br.ReadByte)
+                    buf.Add(br.ReadByte)
                 Loop
-                buf_lz = LZ(buf_lz_long, windowsize_bits, maxmatchsize_bits, 3)
+                buf_lz = LZ(buf, windowsize_bits, maxmatchsize_bits, 3)
 
             End Using
         End Using
