@@ -62,8 +62,8 @@ Partial Public Class MainForm
     ''' </summary>
     Private Sub ProcessReceiveWithRetry()
         Dim i As Integer
-        Dim tmplst As List(Of Integer)
-        Dim readreqpkt As Integer
+        Dim reqpackets As List(Of Integer)
+        Dim lastreqpacket As Integer
         Dim prevpacket As Integer
 
         Select Case submode
@@ -72,51 +72,51 @@ Partial Public Class MainForm
                 ' run together.
                 If IsPlayBufferEmpty() = False Then Exit Select
 
-                tmplst = New List(Of Integer)
-                readreqpkt = -1
+                reqpackets = New List(Of Integer)
+                lastreqpacket = -1
 
                 ' The request always carries exactly five packet numbers. With no file information
                 ' yet, all five are 0.
                 If states.filesize < 0 Then
-                    tmplst.Add(&H0)
-                    tmplst.Add(&H0)
-                    tmplst.Add(&H0)
-                    tmplst.Add(&H0)
-                    tmplst.Add(&H0)
-                    readreqpkt = &H0
+                    reqpackets.Add(&H0)
+                    reqpackets.Add(&H0)
+                    reqpackets.Add(&H0)
+                    reqpackets.Add(&H0)
+                    reqpackets.Add(&H0)
+                    lastreqpacket = &H0
                 Else
 
                     ' Collects up to five missing packets, from the lowest index upward. A packet
-                    ' counts as missing when it has no entry or an entry of False. readreqpkt ends
-                    ' as the highest index requested, e.g. missing 3, 7, 9 gives 9.
+                    ' counts as missing when it has no entry or an entry of False. lastreqpacket
+                    ' ends as the highest index requested, e.g. missing 3, 7, 9 gives 9.
                     For i = 0 To states.maxpacketsnum
 
                         If states.packets.ContainsKey(i) = False OrElse _
                             states.packets(i) = False Then
 
-                            tmplst.Add(i)
-                            readreqpkt = i
+                            reqpackets.Add(i)
+                            lastreqpacket = i
                         End If
 
-                        If tmplst.Count >= 5 Then Exit For
+                        If reqpackets.Count >= 5 Then Exit For
                     Next
 
                     ' Nothing is missing, so this asks for one past the last packet and leaves
                     ' lastreqpacket at -1.
-                    If tmplst.Count = 0 Then
-                        tmplst.Add(states.maxpacketsnum + 1)
+                    If reqpackets.Count = 0 Then
+                        reqpackets.Add(states.maxpacketsnum + 1)
                     End If
                 End If
 
                 ' Unused slots are filled with &HFEFF so the count stays at five.
-                Do While tmplst.Count < 5
-                    tmplst.Add(&HFEFF)
+                Do While reqpackets.Count < 5
+                    reqpackets.Add(&HFEFF)
                 Loop
 
-                states.lastreqpacket = readreqpkt
+                states.lastreqpacket = lastreqpacket
 
                 SetPlayTone(2)
-                SetPlayBytes(CreateRequestPacket(tmplst.ToArray, states.snd_headersize))
+                SetPlayBytes(CreateRequestPacket(reqpackets.ToArray, states.snd_headersize))
                 submode = 3
                 timer = DateTime.Now
 
@@ -164,12 +164,12 @@ Partial Public Class MainForm
                         states.starttime = DateTime.Now
                     End If
 
-                    Dim bb As Byte() = GetRecordBytes()
+                    Dim packet As Byte() = GetRecordBytes()
 
                     ' An empty read with a non-empty buffer ends the session.
-                    If bb.Length = 0 Then stopflag = True
+                    If packet.Length = 0 Then stopflag = True
 
-                    prevpacket = AnalyzeDataPacket(bb, states.rcv_framesize, states)
+                    prevpacket = AnalyzeDataPacket(packet, states.rcv_framesize, states)
                 End If
 
                 ' When the last requested packet arrives, the next request goes out at once. If
@@ -531,7 +531,7 @@ Partial Public Class MainForm
     End Enum
 
     ''' <summary>
-    ''' Shared state for one session, recreated by StartReceiveWithRetry.
+    ''' Shared state for one session, recreated by each Start method.
     ''' </summary>
     Private Class StateHolder
         '送信側変数

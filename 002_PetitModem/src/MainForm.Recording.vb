@@ -16,7 +16,7 @@ Partial Public Class MainForm
         'JP: タイトルを更新 'EN: Update title
         Text = Application.ProductName
 
-        'JP: 速度を9600bpsに設定 'EN: Set speed to 9600bps
+        'JP: 速度を2400bpsに設定 'EN: Set speed to 2400bps
         ComboBoxSpeed.SelectedIndex = 3
 
         'JP: 録音波形描画用の設定 'EN: Settings for recording waveform drawing
@@ -75,28 +75,28 @@ Partial Public Class MainForm
     Public Sub OnRecord(ByVal hwi As IntPtr, ByVal whptr As IntPtr)
         ' This stays empty when neither a file nor a device is open, so sc is 0. An unknown
         ' wi_mode still throws below.
-        Dim data_ As Byte() = New Byte() {}
+        Dim data As Byte() = New Byte() {}
         If wi_filest IsNot Nothing Then
             'JP: 録音オン
             'JP: ファイルから録音の場合 'EN: When record from file
-            data_ = New Byte(wi_bufferbytes - 1) {}
-            ' A read of 0 bytes marks the end of the file. data_ is then empty, so no samples are
+            data = New Byte(wi_bufferbytes - 1) {}
+            ' A read of 0 bytes marks the end of the file. data is then empty, so no samples are
             ' processed on this call.
-            Dim rbytes As Integer = wi_filest.Read(data_, 0, data_.Length)
+            Dim rbytes As Integer = wi_filest.Read(data, 0, data.Length)
             If rbytes > 0 Then
                 'JP: rbytesバイトまで録音済み
-                ReDim Preserve data_(rbytes - 1)
+                ReDim Preserve data(rbytes - 1)
             Else
                 'JP: 0バイト読み出し=EOF
-                data_ = New Byte() {}
+                data = New Byte() {}
                 wi_fileactive = False
             End If
         ElseIf wi_handle <> IntPtr.Zero Then
             'JP: 録音オン
             'JP: 録音機から録音の場合 'EN: When record from recorder
-            data_ = New Byte(Marshal.ReadInt32(whptr, Marshal.OffsetOf(GetType(WAVEHDR), "dwBytesRecorded").ToInt32()) - 1) {}
+            data = New Byte(Marshal.ReadInt32(whptr, Marshal.OffsetOf(GetType(WAVEHDR), "dwBytesRecorded").ToInt32()) - 1) {}
             'JP: バッファから読み出し 'EN: Read from buffer
-            Marshal.Copy(Marshal.ReadIntPtr(whptr, 0), data_, 0, data_.Length)
+            Marshal.Copy(Marshal.ReadIntPtr(whptr, 0), data, 0, data.Length)
             Marshal.WriteInt32(whptr, Marshal.OffsetOf(GetType(WAVEHDR), "dwBytesRecorded").ToInt32(), 0)
             'JP: バッファを再利用できるようにする 'EN: Make the buffer reusable
             Dim mr As MMRESULT = waveInAddBuffer(hwi, whptr, CUInt(Marshal.SizeOf(GetType(WAVEHDR))))
@@ -106,7 +106,7 @@ Partial Public Class MainForm
         End If
 
         'JP: データ処理 'EN: Process data
-        Dim sc As Integer = data_.Count \ wi_fmt.nBlockAlign
+        Dim sc As Integer = data.Count \ wi_fmt.nBlockAlign
         Select Case wi_mode
             Case ModulationType.FSK75bps, ModulationType.FSK300bps_1080Hz, ModulationType.FSK300bps_1750Hz, ModulationType.FSK600bps, ModulationType.FSK1200bps
                 'JP: FSK 'EN: FSK
@@ -123,9 +123,9 @@ Partial Public Class MainForm
                     If wi_fmt.wBitsPerSample = 8 Then
                         ' 8-bit PCM is unsigned and centred on 128, while 16-bit is signed. Any
                         ' other sample width leaves m at 0.
-                        m = (data_(n * wi_fmt.nBlockAlign) - 128) / 128.0
+                        m = (data(n * wi_fmt.nBlockAlign) - 128) / 128.0
                     ElseIf wi_fmt.wBitsPerSample = 16 Then
-                        m = BitConverter.ToInt16(data_, n * wi_fmt.nBlockAlign) / 32768.0
+                        m = BitConverter.ToInt16(data, n * wi_fmt.nBlockAlign) / 32768.0
                     End If
 
                     ' This is a running power estimate with a weight of 1/2048 per sample. The
@@ -314,9 +314,9 @@ Partial Public Class MainForm
                     Dim vc As Double
                     Dim vs As Double
                     If wi_fmt.wBitsPerSample = 8 Then
-                        m = (data_(n * wi_fmt.nBlockAlign) - 128) / 128.0
+                        m = (data(n * wi_fmt.nBlockAlign) - 128) / 128.0
                     ElseIf wi_fmt.wBitsPerSample = 16 Then
-                        m = BitConverter.ToInt16(data_, n * wi_fmt.nBlockAlign) / 32768.0
+                        m = BitConverter.ToInt16(data, n * wi_fmt.nBlockAlign) / 32768.0
                     End If
 
                     wi_level = (wi_level * 2047 + m * m * 2) / 2048.0
@@ -354,9 +354,9 @@ Partial Public Class MainForm
                     Dim pointcolor As Color = Color.Blue
 
                     'JP: ωは連続で更新されるが周波数誤差には影響しない(直交検波時に常に元に戻される)  
-                    'EN: ϖ is continuously updated, which does not affect the frequency error (always reset when orthogonal detection occurs)
+                    'EN: ω is continuously updated, which does not affect the frequency error (always reset when orthogonal detection occurs)
                     'JP: δωでは誤差が発生する。1シンボルで完全に無くさないと次に影響するので初回に必ず0に矯正する必要 
-                    'EN: Errors occur with δϖ. Unless it is completely erased in one symbol, the next symbol is affected, so at the beginning it is necessary to correct to 0
+                    'EN: Errors occur with δω. Unless it is completely erased in one symbol, the next symbol is affected, so at the beginning it is necessary to correct to 0
                     wi_timecount += 1.0 - 2 * Math.PI * wi_d_omega / wi_fmt.nSamplesPerSec / wi_omega_m
                     wi_bittime += 1
                     If (wi_bittime - 1 < wi_symbolwidth / 2) AndAlso wi_bittime > wi_symbolwidth / 2 Then
@@ -381,41 +381,41 @@ Partial Public Class MainForm
                         wi_gardner_s2 = (gardner_dvc + gardner_dvs) / Math.Sqrt(2)
                         wi_gardner_c2 = (gardner_dvc - gardner_dvs) / Math.Sqrt(2)
 
-                        ' ϴt is the phase in eighths of a turn, shifted to be positive, then
-                        ' reduced to its distance from the nearest eighth in (-0.5, 0.5]. For
+                        ' eighthoffset is the phase in eighths of a turn, shifted to be positive,
+                        ' then reduced to its distance from the nearest eighth in (-0.5, 0.5]. For
                         ' example, fai = π/4 + 0.1 gives about 9.13, then 0.13.
                         Dim fai As Double = Math.Atan2(gardner_dvs, gardner_dvc)
-                        Dim ϴt As Double = (fai / Math.PI / 2 + 1) * 8
+                        Dim eighthoffset As Double = (fai / Math.PI / 2 + 1) * 8
                         'JP: 整数ズレがあった場合整数に戻す。+-0.5は85％なのでそのまま 
                         'EN: If there is an integer shift, restore to integer. +-0.5 is 85%, so leave as is
-                        While ϴt > 0.5
-                            ϴt -= 1
+                        While eighthoffset > 0.5
+                            eighthoffset -= 1
                         End While
                         ' This is the phase change since the previous decision, in turns, folded
                         ' into 0 to 1. For example, a change of -π/2 gives -0.25, which becomes
                         ' 0.75.
-                        Dim Δϴ As Double = (fai - wi_r) / Math.PI / 2
-                        wi_r = fai
-                        While Δϴ > 1
-                            Δϴ -= 1
+                        Dim dphase As Double = (fai - wi_lastphase) / Math.PI / 2
+                        wi_lastphase = fai
+                        While dphase > 1
+                            dphase -= 1
                         End While
-                        While Δϴ < 0
-                            Δϴ += 1
+                        While dphase < 0
+                            dphase += 1
                         End While
-                        Dim bit2_ As Integer
-                        Dim Δɪ As Double
+                        Dim dibit As Integer
+                        Dim quadrantoffset As Double
                         ' Quadrants are centred on 1/8, 3/8, 5/8 and 7/8 turn and map to dibits 0,
-                        ' 2, 3 and 1, so neighbouring quadrants differ in one bit. Δɪ is the
-                        ' offset from the quadrant centre, in turns, and feeds the frequency
+                        ' 2, 3 and 1, so neighbouring quadrants differ in one bit. quadrantoffset
+                        ' is the offset from the quadrant centre, in turns, and feeds the frequency
                         ' correction.
-                        If Δϴ < 0.25 Then
-                            bit2_ = 0 : Δɪ = Δϴ - 1.0 / 8
-                        ElseIf Δϴ < 0.5 Then
-                            bit2_ = 2 : Δɪ = Δϴ - 3.0 / 8
-                        ElseIf Δϴ < 0.75 Then
-                            bit2_ = 3 : Δɪ = Δϴ - 5.0 / 8
+                        If dphase < 0.25 Then
+                            dibit = 0 : quadrantoffset = dphase - 1.0 / 8
+                        ElseIf dphase < 0.5 Then
+                            dibit = 2 : quadrantoffset = dphase - 3.0 / 8
+                        ElseIf dphase < 0.75 Then
+                            dibit = 3 : quadrantoffset = dphase - 5.0 / 8
                         Else
-                            bit2_ = 1 : Δɪ = Δϴ - 7.0 / 8
+                            dibit = 1 : quadrantoffset = dphase - 7.0 / 8
                         End If
                         Dim received As Boolean = False
                         ' Each PSK byte takes five dibits. The first must have a low bit of 0 (the
@@ -426,21 +426,21 @@ Partial Public Class MainForm
                         If wi_cbit = 0 Then
                             'JP: データ1bit決定後 
                             'EN: After determining data 1 bit
-                            If bit2_ = 0 OrElse bit2_ = 2 Then
-                                wi_data = (bit2_ And 2) >> 1
+                            If dibit = 0 OrElse dibit = 2 Then
+                                wi_data = (dibit And 2) >> 1
                                 wi_cbit = 1
                                 received = True
                             End If
                         ElseIf wi_cbit < 7 Then
                             'JP: データ2bit目～7bit目 
                             'EN: Data 2 bit ～ 7 bit
-                            wi_data += bit2_ << wi_cbit
+                            wi_data += dibit << wi_cbit
                             wi_cbit += 2
                             received = True
-                        ElseIf bit2_ = 2 OrElse bit2_ = 3 Then
+                        ElseIf dibit = 2 OrElse dibit = 3 Then
                             'JP: データ8bit目 
                             'EN: Data 8 bit
-                            wi_data += (bit2_ And 1) << 7
+                            wi_data += (dibit And 1) << 7
                             wi_recordbuf.Add(CByte(wi_data))
                             wi_cbit = 0
                             wi_data = 0
@@ -449,8 +449,8 @@ Partial Public Class MainForm
 
                         If received Then
                             ' The frequency is corrected only after an accepted symbol: 10 times
-                            ' the quadrant offset plus a small share of ϴt, clamped to ±7.
-                            wi_d_omega += Δɪ * 10 + ϴt / 2000 '補正 
+                            ' the quadrant offset plus a small share of eighthoffset, clamped to ±7.
+                            wi_d_omega += quadrantoffset * 10 + eighthoffset / 2000 '補正 
                             If wi_d_omega > 7 Then
                                 wi_d_omega = 7
                             End If
@@ -543,19 +543,19 @@ Partial Public Class MainForm
             Dim d As Double = Math.Cos(PI * n * symbolrate / samplerate * rolloff)
             Dim fn As Double = 2.0 * rolloff * n * symbolrate / samplerate
 
-            Dim fir_ As Double
+            Dim tap As Double
             ' 1 − fn² reaches zero where d does, and the formula is 0/0; in floating point d is only
             ' near zero there, so the test is on fn. π/4 · sinc is its limit there.
             If fn * fn = 1 Then
-                fir_ = PI * sinc / 4
+                tap = PI * sinc / 4
             Else
-                fir_ = sinc * d / (1 - fn * fn)
+                tap = sinc * d / (1 - fn * fn)
             End If
 
             ' Taps are added in pairs around the centre, so the table is symmetric with an odd
             ' length of 2n + 1.
-            fir.Insert(0, fir_)
-            fir.Add(fir_)
+            fir.Insert(0, tap)
+            fir.Add(tap)
 
             ' The loop stops only after passing one symbol of samples, once the bound 1 / (x ·
             ' (fn² − 1)) drops under 0.01. With rolloff 0 that bound is negative, so the loop ends

@@ -705,11 +705,11 @@ CONTINUE_PROC:
                     states.starttime = DateTime.Now
                 End If
 
-                Dim consumedbytes As Integer = 0
+                Dim packetnum As Integer = 0
                 ' The first call gets the new bytes and later calls get an empty array. This
                 ' repeats until AnalyzeDataPacket returns a negative value.
-                While consumedbytes >= 0
-                    consumedbytes = AnalyzeDataPacket(packet, states.rcv_framesize, states)
+                While packetnum >= 0
+                    packetnum = AnalyzeDataPacket(packet, states.rcv_framesize, states)
 
                     ReDim packet(-1)
                 End While
@@ -837,9 +837,9 @@ CONTINUE_PROC:
 
             ' The first call gets the new bytes and later calls get an empty array, until a
             ' negative result.
-            Dim consumedbytes As Integer = 0
-            While consumedbytes >= 0
-                consumedbytes = AnalyzeDataPacket(packet, states.rcv_framesize, states)
+            Dim packetnum As Integer = 0
+            While packetnum >= 0
+                packetnum = AnalyzeDataPacket(packet, states.rcv_framesize, states)
 
                 ReDim packet(-1)
             End While

@@ -51,7 +51,7 @@ Partial Public Class MainForm
         wi_level = 1 / 256.0 : wi_autogain = 16 : wi_dv = 0 : wi_dmk = 0 : wi_dsp = 0
         wi_gardner_dv1 = 0 : wi_gardner_dv2 = 0 : wi_gardner_c1 = 0 : wi_gardner_s1 = 0
         wi_gardner_c2 = 0 : wi_gardner_s2 = 0 : wi_vs = 0 : wi_vc = 0
-        wi_cbit = 0 : wi_data = 0 : wi_r = 0 : wi_d_omega = 0
+        wi_cbit = 0 : wi_data = 0 : wi_lastphase = 0 : wi_d_omega = 0
         wi_dd = New List(Of Double)(New Double() {0, 0, 0, 0})
         wi_dd_1 = New List(Of Double)
         wi_dc1 = New List(Of Double)(New Double(wi_fir.Count - 1) {})

@@ -303,7 +303,7 @@ Partial Public Class MainForm
     Dim wi_bittime As Double
     Dim wi_bittime2 As Integer
     Dim wi_data As Integer
-    Dim wi_r As Double
+    Dim wi_lastphase As Double
     Dim wi_recordbuf As List(Of Byte)
     Dim wi_d_omega As Double
     Dim wi_r8_1 As Double
